@@ -1,0 +1,130 @@
+using System.Xml;
+
+namespace JalvoRia.Xlsx
+{
+    internal class CT_lnRef : XlsxBase
+    {
+        internal XlsxBaseAttr idx; // ST_StyleMatrixColumnIndex
+        internal CT_schemeClr schemeClr;
+        internal CT_scrgbClr scrgbClr;
+        internal CT_schemeClr srgbClr;
+        internal CT_schemeClr hslClr;
+        internal CT_schemeClr prstClr;
+        internal CT_schemeClr sysClr;
+        public CT_lnRef() { }
+		public CT_lnRef(XmlReader reader, XlsxBase parent)
+		{
+			this.SetParent(parent);
+			GetElementData(reader);
+		}
+        protected override void Dispose(bool disposing)
+        {
+            if(!this.disposed)
+            {
+                if(disposing)
+                {
+                	if(schemeClr != null) schemeClr = null;
+                	if(scrgbClr != null) scrgbClr = null;
+                	if(srgbClr != null) srgbClr = null;
+                	if(hslClr != null) hslClr = null;
+                	if(prstClr != null) prstClr = null;
+                	if(sysClr != null) sysClr = null;
+ 
+                }
+            }
+            base.Dispose (disposing);
+        }
+        
+        internal override bool GetElementData(XmlReader reader)
+		{
+			this.SetOriginalNodeName(reader);
+			
+            if (reader.HasAttributes)
+			{
+                int attrCount = reader.AttributeCount;
+                for (int i=0; i<attrCount; ++i)
+				{
+                    reader.MoveToAttribute(i);
+                    switch(reader.Name)
+					{
+						case "idx":
+							GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref idx, reader);
+                            break;
+						default:
+							LearnAttribute(reader.Name, reader.Value);
+							break;
+					}
+                }
+                reader.MoveToElement();
+			}
+			if (!reader.IsEmptyElement)
+			{
+				while(reader.Read())
+				{
+					if(reader.NodeType == XmlNodeType.EndElement) break;
+					if(reader.NodeType != XmlNodeType.Element)  continue;
+					switch(reader.Name)
+					{
+						case "a:schemeClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_schemeClr>(ref schemeClr, reader);						
+							break;
+						case "a:scrgbClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_scrgbClr>(ref scrgbClr, reader);						
+							break;
+						case "a:srgbClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_schemeClr>(ref srgbClr, reader);						
+							break;
+						case "a:hslClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_schemeClr>(ref hslClr, reader);						
+							break;
+						case "a:prstClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_schemeClr>(ref prstClr, reader);						
+							break;
+						case "a:sysClr":
+							this.GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_schemeClr>(ref sysClr, reader);						
+							break;
+						default:
+							this.AppendDefaultNodeList(reader);
+							break;
+					}
+				}
+			}
+			return true;
+		}
+        internal CT_scrgbClr CreateScrgbClr(string tagName)
+        {
+            CT_scrgbClr rc = new CT_scrgbClr();
+			rc.r = new XlsxBaseAttr();
+			rc.g = new XlsxBaseAttr();
+			rc.b = new XlsxBaseAttr();
+			rc.SetParent(this, tagName);
+            this.AppendDefaultNodeList(null, rc);
+
+			rc.r.value = "0";
+			rc.g.value = "0";
+			rc.b.value = "0";
+
+			rc.LearnAttribute("r", null, rc.r);
+			rc.LearnAttribute("g", null, rc.g);
+			rc.LearnAttribute("b", null, rc.b);
+
+			this.SetModify();
+			return rc;
+        }
+
+        internal CT_schemeClr CreateSchemeClr(string tagName, XlsxDrawValue drawValue)
+        {
+            CT_schemeClr rc = new CT_schemeClr();
+			rc.val = new XlsxBaseAttr();
+			rc.SetParent(this, tagName);
+            this.AppendDefaultNodeList(null, rc);
+
+			rc.val.value = "0";
+
+			rc.LearnAttribute("val", null, rc.val);
+
+			this.SetModify();
+			return rc;
+        }
+	}
+}
