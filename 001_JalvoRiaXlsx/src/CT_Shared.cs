@@ -149,7 +149,7 @@ class CT_workbook : XlsxBase {
     internal XlsxBookData xlsxBookData = null;
     public CT_workbook() {
     }
-    public CT_workbook(XmlReader reader, XlsxBase parent) { SetParent(parent, null); GetElementData(reader); }
+    public CT_workbook(XmlReader reader, XlsxBase parent = null) { SetParent(parent, null); GetElementData(reader); }
     protected override void Dispose(bool disposing) {
         if (!disposed) {
             if (disposing) {

@@ -12,7 +12,7 @@ namespace JalvoRia.Xlsx
         internal CT_shape shape;
 
         public CT_xml() : base() { }
-        public CT_xml(System.Xml.XmlReader reader, XlsxBase parent) : base()
+        public CT_xml(System.Xml.XmlReader reader, XlsxBase parent = null) : base()
         {
             this.SetParent(parent);
             this.GetElementData(reader);

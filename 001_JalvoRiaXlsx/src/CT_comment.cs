@@ -44,7 +44,7 @@ namespace JalvoRia.Xlsx
                     {
                         if (name == "ref")
                         {
-                            XlsxBase.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.reference, reader);
+                            base.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.reference, reader);
                             continue;
                         }
                     }

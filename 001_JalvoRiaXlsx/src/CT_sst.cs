@@ -50,13 +50,13 @@ namespace JalvoRia.Xlsx
                         {
                             if (name == "uniqueCount")
                             {
-                                XlsxBase.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.uniqueCount, reader);
+                                base.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.uniqueCount, reader);
                                 continue;
                             }
                         }
                         else
                         {
-                            XlsxBase.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.count, reader);
+                            base.GET_ELEMNTDATA_MACRO_ATTRIBUTES(ref this.count, reader);
                             continue;
                         }
                     }

@@ -7,6 +7,11 @@ namespace JalvoRia.Xlsx{
         internal const int DEF_CorderValid_rgb = 0x00000004;
         internal const int DEF_CorderValid_theme = 0x00000008;
         internal const int DEF_CorderValid_tint = 0x00000010;
+        internal const int KEY_VALID_indexed = DEF_CorderValid_indexed;
+        internal const int KEY_VALID_auto = DEF_CorderValid_auto;
+        internal const int KEY_VALID_rgb = DEF_CorderValid_rgb;
+        internal const int KEY_VALID_theme = DEF_CorderValid_theme;
+        internal const int KEY_VALID_tint = DEF_CorderValid_tint;
         internal UInt32 validFlgs;
         internal UInt32 indexed;
         internal bool _auto;             //Indicates that the IcvFore/IcvBack value provided is the default system color for the fill foreground.

@@ -43,7 +43,7 @@ namespace JalvoRia.Xlsx
 		}
 		#endregion
 		#region public CT_table(System.Xml.XmlReader reader)	コンストラクタ
-		public CT_table(System.Xml.XmlReader reader, XlsxBase parent)
+		public CT_table(System.Xml.XmlReader reader, XlsxBase parent = null)
 		{
 			this.SetParent(parent, null);
 			this.GetElementData(reader);

@@ -29,7 +29,7 @@ namespace JalvoRia.Xlsx
 		}
 		#endregion
 		#region public CT_Types(System.Xml.XmlReader reader)	コンストラクタ
-		public CT_Types(System.Xml.XmlReader reader, XlsxBase parent)
+		public CT_Types(System.Xml.XmlReader reader, XlsxBase parent = null)
 		{
 			this.SetParent(parent, null);
 			this.GetElementData(reader);
@@ -185,7 +185,7 @@ namespace JalvoRia.Xlsx
 
 
 		#region internal CT_Default CreateDefault(string extension, string contentType, bool replaceMode)	子要素作成
-		internal CT_Default CreateDefault(string extension, string contentType, bool replaceMode)
+		internal CT_Default CreateDefault(string extension, string contentType, bool replaceMode = false)
 		{
 			// 拡張子で検索（このCT_Typesにある要素のスキャン）し、同じものを探す
 			if (replaceMode == true)

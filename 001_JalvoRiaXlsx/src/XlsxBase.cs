@@ -53,7 +53,7 @@ namespace JalvoRia.Xlsx
 		}
 
 		/*------------------------------------------------------------*/
-		internal void SetParent(XlsxBase parent, string name)
+		internal void SetParent(XlsxBase parent, string name = null)
 		{
 			this.parent = parent;
 			if(name != null)
@@ -85,6 +85,7 @@ namespace JalvoRia.Xlsx
 					null, false, -1
 					);
 			}
+			reader.MoveToElement();
 
 			// 空の要素だったらおしまいっと
 			if(reader.IsEmptyElement)
@@ -119,9 +120,9 @@ namespace JalvoRia.Xlsx
 		internal bool LearnAttribute(
 			string name,
 			string value,
-			XlsxBaseAttr customAttr,
-			bool reLearn,
-			int insertPosition
+			XlsxBaseAttr customAttr = null,
+			bool reLearn = false,
+			int insertPosition = -1
 			)
 		{
 			int i, len;
@@ -209,7 +210,7 @@ namespace JalvoRia.Xlsx
 		}
 
 		/*------------------------------------------------------------*/
-		internal bool AppendDefaultNodeList(XmlReader reader, XlsxBase cc, int insertPosition, bool insertNext)
+		internal bool AppendDefaultNodeList(XmlReader reader, XlsxBase cc = null, int insertPosition = -1, bool insertNext = false)
 		{
 			XlsxBase xb;
 
@@ -688,7 +689,7 @@ namespace JalvoRia.Xlsx
 
 		/*------------------------------------------------------------*/
 		// SortArray
-		internal override int AddChild(XlsxBase child, int insertPosition, IList<XlsxBase> items)
+		internal override int AddChild(XlsxBase child, int insertPosition = -1, IList<XlsxBase> items = null)
 		{
 			return base.AddChild(child, insertPosition, items == null ? this.mainNodeList : items);
 		}
@@ -709,7 +710,7 @@ namespace JalvoRia.Xlsx
 
 		/*------------------------------------------------------------*/
 		// XlsxBase 専用
-		internal bool RemoveChild(int index, int count)
+		internal bool RemoveChild(int index, int count = 1)
 		{
 			if(index < 0 || (index + count) > this.GetMainChildCount())
 			{

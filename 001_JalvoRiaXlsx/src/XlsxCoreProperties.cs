@@ -10,7 +10,7 @@ namespace JalvoRia.Xlsx
 		internal CT_COMMON_has_string_only appVersion;
 
 		public CT_app() { }
-		public CT_app(XmlReader reader, XlsxBase parent)
+		public CT_app(XmlReader reader, XlsxBase parent = null)
 		{
 			this.SetParent(parent, null);
 			GetElementData(reader);

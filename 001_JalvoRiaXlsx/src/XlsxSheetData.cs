@@ -1537,7 +1537,7 @@ namespace JalvoRia.Xlsx
 			{
 				return false;
 			}
-			DrawParam drawParam = new DrawParam(twoTop.GetFirstChild());
+			DrawParam drawParam = new DrawParam((XlsxBaseDrw)twoTop.GetFirstChild());
 			xlsxDrawing.maxId++;
 			if (xlsxDrawing.maxId < 2)
 			{

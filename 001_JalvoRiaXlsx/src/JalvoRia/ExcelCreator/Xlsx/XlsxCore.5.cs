@@ -192,7 +192,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 return;
             }
             double num5 = 0.0;
-            xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref num5, completeLoopFlag: true);
+            xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref num5, ignoreZeroHeight: true);
             int defaultHeight = (int)(num5 * 100.0);
             for (int i = 0; i < row; i++)
             {

@@ -556,7 +556,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			if (rectangle.X == -1 || rectangle.Y == -1)
 			{
 				int x = 0, y = 0;
-				GetCurrentPos(ref x, ref y);
+				GetCurrentPos(xlsxBookInfo.xlsxBookData, ref x, ref y);
 				rectangle.X = x;
 				rectangle.Y = y;
 			}
