@@ -6,7 +6,7 @@ using System.Globalization;
 
 namespace JalvoRia.ExcelCreator
 {
-    public class Format
+    internal class Format
     {
         const byte TYPE_NUM = 1;
         const byte TYPE_STR = 2;

@@ -7,6 +7,12 @@ Module Module1
     Public Const HS_FDIAGONAL = 2
     Public Const HS_HORIZONTAL = 0
     Public Const HS_VERTICAL = 1
+    Public Const PS_SOLID = 0
+    Public Const PS_DASH = 1
+    Public Const PS_DOT = 2
+    Public Const PS_DASHDOT = 3
+    Public Const PS_DASHDOTDOT = 4
+    Public Const PS_NULL = 5
 
     ''' <summary>
     ''' The rect is in 0.01 mm units; RECT2 is used because its fields are 32-bit.

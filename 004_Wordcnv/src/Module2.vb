@@ -161,9 +161,9 @@ Module Module2
         Select Case intFontSz
             Case 120
                 If ColWidthSw = 0 Then
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-12P.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-12P.XLSX"
                 Else
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-12PW.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-12PW.XLSX"
                 End If
                 OrgRowHeight = 12
                 EmfScaleH = 1
@@ -180,9 +180,9 @@ Module Module2
 
             Case 110
                 If ColWidthSw = 0 Then
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-11P.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-11P.XLSX"
                 Else
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-11PW.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-11PW.XLSX"
                 End If
                 OrgRowHeight = 12
                 OrgColWidth = 0.62
@@ -195,9 +195,9 @@ Module Module2
 
             Case 100
                 If ColWidthSw = 0 Then
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-10P.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-10P.XLSX"
                 Else
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-10PW.XLSX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-10PW.XLSX"
                 End If
                 OrgRowHeight = 10.5
                 OrgColWidth = 0.58
@@ -210,9 +210,9 @@ Module Module2
 
             Case 90
                 If ColWidthSw = 0 Then
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-09P.xlsX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-09P.xlsX"
                 Else
-                    XlsOpenO = Path_Exe & "\Point_Xlsx\TMP-09PW.xlsX"
+                    XlsOpenO = Path_Exe & "/Point_Xlsx/TMP-09PW.xlsX"
                 End If
                 OrgRowHeight = 9.75
                 OrgColWidth = 0.55
@@ -327,7 +327,7 @@ Module Module2
 
         ' From inside Excel_Xlsx this names the same folder, so the parts land next to the
         ' archive.
-        System.IO.Compression.ZipFile.ExtractToDirectory("excel_xlsx.zip", "..\Excel_Xlsx")
+        System.IO.Compression.ZipFile.ExtractToDirectory("excel_xlsx.zip", "../Excel_Xlsx")
 
         ' Temp フォルダの取得
         Dim tempFolder As String =
@@ -356,8 +356,8 @@ Module Module2
 
         ' A workbook with no text cells has no sharedStrings.xml and skips the rewrite. The
         ' original is copied aside because Excel_cnv reads the copy and overwrites the part.
-        If My.Computer.FileSystem.FileExists("xl\sharedStrings.xml") Then
-            My.Computer.FileSystem.CopyFile("xl\sharedStrings.xml", "org_sharedStrings.xml", True)
+        If My.Computer.FileSystem.FileExists("xl/sharedStrings.xml") Then
+            My.Computer.FileSystem.CopyFile("xl/sharedStrings.xml", "org_sharedStrings.xml", True)
 
             wkStr = "文書ファイル編集中にエラーが発生しました"
             If Excel_cnv() = False Then
@@ -372,17 +372,17 @@ Module Module2
         ChDir(Path_Exe)                 ' 1.4.6 意味あるかは不明
 
         ' Removed so the previous archive is not packed into the new workbook.
-        If My.Computer.FileSystem.FileExists("Excel_Xlsx\excel_xlsx.zip") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx\excel_xlsx.zip")
+        If My.Computer.FileSystem.FileExists("Excel_Xlsx/excel_xlsx.zip") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx/excel_xlsx.zip")
         System.Threading.Thread.Sleep(1000)
-        If IO.File.Exists("Excel_Xlsx\excel_xlsx.zip") Then IO.File.Delete("Excel_Xlsx\excel_xlsx.zip")
+        If IO.File.Exists("Excel_Xlsx/excel_xlsx.zip") Then IO.File.Delete("Excel_Xlsx/excel_xlsx.zip")
 
         Dim Drawings_File As String
         Dim strtmp As String
         Dim twocellAnchor As String
 
-        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx\xl\drawings") Then
+        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx/xl/drawings") Then
             For Each Drawings_File In My.Computer.FileSystem.GetFiles(
-                    "Excel_Xlsx\xl\drawings",
+                    "Excel_Xlsx/xl/drawings",
                     FileIO.SearchOption.SearchTopLevelOnly,
                     "*.xml")
 
@@ -437,11 +437,11 @@ Module Module2
         System.Windows.Forms.Application.DoEvents()
 
         ' Only the extracted parts are removed; the Excel_Xlsx folder itself stays.
-        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx\xl") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx\xl", FileIO.DeleteDirectoryOption.DeleteAllContents)
-        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx\docProps") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx\docProps", FileIO.DeleteDirectoryOption.DeleteAllContents)
-        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx\_rels") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx\_rels", FileIO.DeleteDirectoryOption.DeleteAllContents)
-        If My.Computer.FileSystem.FileExists("Excel_Xlsx\[Content_Types].xml") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx\[Content_Types].xml")
-        If My.Computer.FileSystem.FileExists("Excel_Xlsx\org_sharedStrings.xml") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx\org_sharedStrings.xml")
+        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx/xl") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx/xl", FileIO.DeleteDirectoryOption.DeleteAllContents)
+        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx/docProps") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx/docProps", FileIO.DeleteDirectoryOption.DeleteAllContents)
+        If My.Computer.FileSystem.DirectoryExists("Excel_Xlsx/_rels") Then My.Computer.FileSystem.DeleteDirectory("Excel_Xlsx/_rels", FileIO.DeleteDirectoryOption.DeleteAllContents)
+        If My.Computer.FileSystem.FileExists("Excel_Xlsx/[Content_Types].xml") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx/[Content_Types].xml")
+        If My.Computer.FileSystem.FileExists("Excel_Xlsx/org_sharedStrings.xml") Then My.Computer.FileSystem.DeleteFile("Excel_Xlsx/org_sharedStrings.xml")
 
         System.Threading.Thread.Sleep(1000)
         If IO.File.Exists("excel_xlsx.zip") Then IO.File.Delete("excel_xlsx.zip")     ' 1.4.6 追加
@@ -514,10 +514,10 @@ ERR_SUB:
         For nxt = 2 To 100
             ' Sheets are numbered from 2. The loop stops at the first missing file, at most
             ' sheet100.
-            If My.Computer.FileSystem.FileExists("Excel_Xlsx\xl\worksheets\sheet" & nxt.ToString & ".xml") = False Then Exit For
+            If My.Computer.FileSystem.FileExists("Excel_Xlsx/xl/worksheets/sheet" & nxt.ToString & ".xml") = False Then Exit For
 
             rdf = My.Computer.FileSystem.OpenTextFileReader(
-                    "Excel_Xlsx\xl\worksheets\sheet" & nxt.ToString & ".xml",
+                    "Excel_Xlsx/xl/worksheets/sheet" & nxt.ToString & ".xml",
                     System.Text.Encoding.GetEncoding("UTF-8"))
             Do While rdf.EndOfStream = False
                 wk_str = ""
@@ -556,13 +556,13 @@ ERR_SUB:
         '本番書き込み処理
         tmpline = ""
         For nxt = 2 To 100
-            If My.Computer.FileSystem.FileExists("Excel_Xlsx\xl\worksheets\sheet" & nxt.ToString & ".xml") = False Then Exit For
+            If My.Computer.FileSystem.FileExists("Excel_Xlsx/xl/worksheets/sheet" & nxt.ToString & ".xml") = False Then Exit For
 
             rdf = My.Computer.FileSystem.OpenTextFileReader(
-                    "Excel_Xlsx\xl\worksheets\sheet" & nxt.ToString & ".xml",
+                    "Excel_Xlsx/xl/worksheets/sheet" & nxt.ToString & ".xml",
                     System.Text.Encoding.GetEncoding("UTF-8"))
             wtf = My.Computer.FileSystem.OpenTextFileWriter(
-                    "Excel_Xlsx\xl\worksheets\new_sheet" & nxt.ToString & ".xml",
+                    "Excel_Xlsx/xl/worksheets/new_sheet" & nxt.ToString & ".xml",
                         False,
                         System.Text.Encoding.GetEncoding("UTF-8"))
             Do While rdf.EndOfStream = False
@@ -601,13 +601,13 @@ ERR_SUB:
             rdf.Close()
             wtf.Close()
             ' The sheet is replaced only after the new file is fully written and closed.
-            My.Computer.FileSystem.CopyFile("Excel_Xlsx\xl\worksheets\new_sheet" & nxt.ToString & ".xml", "Excel_Xlsx\xl\worksheets\sheet" & nxt.ToString & ".xml", True)
-            My.Computer.FileSystem.DeleteFile("Excel_Xlsx\xl\worksheets\new_sheet" & nxt.ToString & ".xml")
+            My.Computer.FileSystem.CopyFile("Excel_Xlsx/xl/worksheets/new_sheet" & nxt.ToString & ".xml", "Excel_Xlsx/xl/worksheets/sheet" & nxt.ToString & ".xml", True)
+            My.Computer.FileSystem.DeleteFile("Excel_Xlsx/xl/worksheets/new_sheet" & nxt.ToString & ".xml")
         Next
 
         'スタイルシートの用意
-        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx\xl\styles.xml", System.Text.Encoding.GetEncoding("UTF-8"))
-        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx\xl\new_styles.xml",
+        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx/xl/styles.xml", System.Text.Encoding.GetEncoding("UTF-8"))
+        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx/xl/new_styles.xml",
                 False,
                 System.Text.Encoding.GetEncoding("UTF-8"))
         chksw = False
@@ -670,8 +670,8 @@ ERR_SUB:
         Loop
         rdf.Close()
         wtf.Close()
-        My.Computer.FileSystem.CopyFile("Excel_Xlsx\xl\new_styles.xml", "Excel_Xlsx\xl\styles.xml", True)
-        My.Computer.FileSystem.DeleteFile("Excel_Xlsx\xl\new_styles.xml")
+        My.Computer.FileSystem.CopyFile("Excel_Xlsx/xl/new_styles.xml", "Excel_Xlsx/xl/styles.xml", True)
+        My.Computer.FileSystem.DeleteFile("Excel_Xlsx/xl/new_styles.xml")
 
         Return (True)
 ERR_SUB:
@@ -693,8 +693,8 @@ ERR_SUB:
         Dim wtf As System.IO.StreamWriter
 
         'スタイルシートの用意
-        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx\xl\styles.xml", System.Text.Encoding.GetEncoding("UTF-8"))
-        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx\xl\new_styles.xml",
+        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx/xl/styles.xml", System.Text.Encoding.GetEncoding("UTF-8"))
+        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx/xl/new_styles.xml",
                 False,
                 System.Text.Encoding.GetEncoding("UTF-8"))
         Dim wkline2, tmpc As String
@@ -782,8 +782,8 @@ ERR_SUB:
         End If
 
         ' Reads the saved original and overwrites xl\sharedStrings.xml.
-        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx\org_sharedStrings.xml", System.Text.Encoding.GetEncoding("UTF-8"))
-        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx\xl\sharedStrings.xml",
+        rdf = My.Computer.FileSystem.OpenTextFileReader("Excel_Xlsx/org_sharedStrings.xml", System.Text.Encoding.GetEncoding("UTF-8"))
+        wtf = My.Computer.FileSystem.OpenTextFileWriter("Excel_Xlsx/xl/sharedStrings.xml",
                 False,
                 System.Text.Encoding.GetEncoding("UTF-8"))
 
@@ -1071,7 +1071,7 @@ ERR_SUB:
                             End If
                             sw1 = False
                         Else
-                            ly = "META_FILE\" & Format(prvbno, "") & ".emf"
+                            ly = "META_FILE/" & Format(prvbno, "") & ".emf"
                             If My.Computer.FileSystem.FileExists(ly) Then
                                 My.Computer.FileSystem.DeleteFile(ly)
                             End If
@@ -1088,7 +1088,7 @@ ERR_SUB:
                         rc2.Bottom = CInt((rc.Bottom - rc.Top) * 10)
                         If rc2.Bottom < 0 Then rc2.Bottom = 0  ' 1.3.0 対応
                         rc2.Right_Renamed = CInt(((mmPaperW * 10) - (Page_RECT.Right + Page_RECT.left)) * 10)
-                        ly = "META_FILE\" & Format(wkbno, "") & ".emf"
+                        ly = "META_FILE/" & Format(wkbno, "") & ".emf"
                         Mhdc = CreateEnhMetaFile(0, ly, rc2, 0)
                         ' Mode 3 is MM_HIMETRIC: 0.01 mm per unit, with y increasing upward. That
                         ' is why every y below is multiplied by -10.
@@ -1276,7 +1276,7 @@ ERR_SUB:
                         pw = pw / 10
                         ph = ph / 10
                         ' ＢＭＰ用一時ファイル作成
-                        strFile = Path_Exe & "\META_FILE\" & Format(wkbno, "") & "bmp.tmp"
+                        strFile = Path_Exe & "/META_FILE/" & Format(wkbno, "") & "bmp.tmp"
                         ' One file per block number, rewritten for each picture of that block,
                         ' with positions and sizes in mm. PICTURE does not set sw1, so a block
                         ' holding only pictures loses its metafile, while its picture is still
@@ -1319,7 +1319,7 @@ ERR_SUB:
 
         ' Same rule as at BLOCK, for the last block of the file.
         If sw1 = False Then
-            ly = "META_FILE\" & Format(prvbno, "") & ".emf"
+            ly = "META_FILE/" & Format(prvbno, "") & ".emf"
             If My.Computer.FileSystem.FileExists(ly) Then
                 My.Computer.FileSystem.DeleteFile(ly)
             End If
@@ -1613,7 +1613,7 @@ ERR_SUB:
 
                     If BlkExist Then
                         ' ブロック枠内にメタデータが存在していれば添付する
-                        EmfFil = Path_Exe & "\META_FILE\" & Format(Blk.No, "") & ".emf"
+                        EmfFil = Path_Exe & "/META_FILE/" & Format(Blk.No, "") & ".emf"
                         ' Only blocks that drew something still have a metafile here.
                         If Dir(EmfFil, FileAttribute.Normal) <> "" Then
                             ' Xlsファイルにデータ転記する
@@ -1628,7 +1628,7 @@ ERR_SUB:
                                 CDbl((Blk.Bottom - Blk.Top) * 0.1) * EmfScaleH)
                         End If
                         'ビットマップのテキストデータがあれば
-                        bmp = Path_Exe & "\META_FILE\" & Format(Blk.No, "") & "bmp.tmp"
+                        bmp = Path_Exe & "/META_FILE/" & Format(Blk.No, "") & "bmp.tmp"
                         If Dir(bmp, FileAttribute.Normal) <> "" Then
                             wf = My.Computer.FileSystem.OpenTextFileReader(
                             bmp,

@@ -9,6 +9,9 @@ Module Protect
     Public Const Sdim_No = 2                                            'ADD 1993-09-19
     Public Const Scode = 4
     Public Srial_No As String
+    Public LCDate As String   '登録日付
+    Public LMDate As String   '使用期限
+    Public TDDate As String   '使用日付
     Public Const ModeNotNet As Boolean = False                          'ADD 1993-12-14
 
     ''' <summary>

@@ -24,7 +24,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
         private const int _MAX_ROW = 1048575;
         private const int _MAX_COLUMN = 16383;
         private const int _MAX_FORMAT = 255;
-        private const int _COMPONENT_KEY = 800912677;
+        protected const int _COMPONENT_KEY = 800912677;
         private const int _MAX_PALETTE = 64;
         private const int _MAX_BUILTINFMT = 58;
         #endregion
