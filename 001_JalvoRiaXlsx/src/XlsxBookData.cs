@@ -181,7 +181,7 @@ namespace JalvoRia.Xlsx
             // 元になるシート情報を読込'
             int version = 0;
             CT_fileVersion fileVersion = GetFileVersion();
-            if (fileVersion != null && fileVersion.lastEdited.value != null)
+            if (fileVersion != null && XlsxBaseAttr.IsValid(fileVersion.lastEdited))
             {
                 int.TryParse(fileVersion.lastEdited.value, out version);
             }
@@ -420,7 +420,7 @@ namespace JalvoRia.Xlsx
             int version = 0;
             // xlsxやスマホで作成したxlsxは、2013以前となっているので
             CT_fileVersion fileVersion = GetFileVersion();
-            if (fileVersion != null && fileVersion.lastEdited.value != null)
+            if (fileVersion != null && XlsxBaseAttr.IsValid(fileVersion.lastEdited))
             {
                 int.TryParse(fileVersion.lastEdited.value, out version);
             }
@@ -561,7 +561,7 @@ namespace JalvoRia.Xlsx
                 int version = 0;
                 // xlsxやスマホで作成したxlsxは、2013以前となっているので
                 CT_fileVersion fileVersion = GetFileVersion();
-                if (fileVersion != null && fileVersion.lastEdited.value != null)
+                if (fileVersion != null && XlsxBaseAttr.IsValid(fileVersion.lastEdited))
                 {
                     int.TryParse(fileVersion.lastEdited.value, out version);
                 }
