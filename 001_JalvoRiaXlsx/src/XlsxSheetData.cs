@@ -1409,7 +1409,7 @@ namespace JalvoRia.Xlsx
 			if (drawValue.DrawType == XlsxDrawType.Picture &&
 				drawValue.fileName != null)
 			{
-				int slPos = 0;
+				int slPos = -1;
 				int perPos = 0;
 				String source = drawValue.fileName;
 				int i;

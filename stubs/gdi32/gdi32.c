@@ -75,6 +75,21 @@ static int utf8to16(const char *s, uint16_t *out, int max, int sjisBytes)
 	return n;
 }
 
+/* Visual Basic passes a Declare's "ByVal ... As String" by reference and mono copies it back after
+ * the call from as many bytes of the UTF-8 buffer as the string has characters, which fails inside
+ * a multi-byte character. The buffer is cut after the last whole character within that length and
+ * padded with spaces, so the copy-back succeeds; Wordcnv does not read its copy after these calls. */
+static void fitCopyBack(const char *s)
+{
+	unsigned char *p = (unsigned char *)s;
+	int chars = 0, keep = 0;
+	for (int i = 0; p[i]; i++)
+		if ((p[i] & 0xC0) != 0x80) chars++;
+	for (int i = 0; i < chars && p[i]; i++)
+		if ((p[i] & 0xC0) != 0x80) keep = i;
+	if (chars && (p[chars] & 0xC0) == 0x80) memset(p + keep, ' ', chars - keep);
+}
+
 static int allocObject(int kind)
 {
 	for (int i = 1; i < MAX_OBJ; i++)
@@ -212,7 +227,10 @@ int CreateFontA(int height, int width, int escapement, int orientation, int weig
 	uint8_t lfb[] = { italic, underline, strike, charset, outPrecision, clipPrecision, quality, pitch };
 	memcpy(o->lf, lf, sizeof lf);
 	memcpy(o->lfb, lfb, sizeof lfb);
-	if (face) utf8to16(face, o->face, 31, -1);
+	if (face) {
+		utf8to16(face, o->face, 31, -1);
+		fitCopyBack(face);
+	}
 	return h;
 }
 
@@ -317,6 +335,7 @@ int TextOutA(int hdc, int x, int y, const char *text, int count)
 	if (!d || !text) return 0;
 	uint16_t w[1024];
 	int n = utf8to16(text, w, 1024, count);
+	fitCopyBack(text);
 	int strBytes = (n * 2 + 3) & ~3;
 	int32_t height = 100;
 	GdiObject *f = objOf((int)d->selected[OBJ_FONT]);
