@@ -127,7 +127,7 @@ namespace JalvoRia.Xlsx
 			objCNvSpPr.SetParent(this, tagName);
 			AppendDefaultNodeList(null, objCNvSpPr);
 
-            objCNvSpPr.txBox.value = "1";
+            objCNvSpPr.txBox.value = drawValue.isTextBox ? "1" : "";
             objCNvSpPr.LearnAttribute("txBox", null, objCNvSpPr.txBox);
 
 			SetModify();

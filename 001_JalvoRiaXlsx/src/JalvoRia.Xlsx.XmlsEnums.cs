@@ -1363,7 +1363,7 @@ namespace JalvoRia.Xlsx
     {
         private static string[] ST_DataValidationType_NameTable =
             new string[] {
-                "",
+                "none",
                 "whole",
                 "decimal",
                 "list",
@@ -1420,7 +1420,7 @@ namespace JalvoRia.Xlsx
     {
         private static string[] ST_DataValidationOperatorType_NameTable =
             new string[] {
-                "",
+                "between",
                 "notBetween",
                 "equal",
                 "notEqual",

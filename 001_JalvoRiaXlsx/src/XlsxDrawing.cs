@@ -1165,6 +1165,7 @@ namespace JalvoRia.Xlsx
                         if (name == drawParam.pic.nvPicPr.cNvPr.name.value)
                         {
                             this.wsDr.RemoveChild(no, 1);
+                            this.LoadDrawTableAll();
                             return true;
                         }
                     }

@@ -1167,7 +1167,7 @@ namespace JalvoRia.Xlsx
 												{
 													continue;
 												}
-												System.Text.StringBuilder sb = new System.Text.StringBuilder();
+												System.Text.StringBuilder sb = new System.Text.StringBuilder(r.t);
 												for (int x = 1; x < pcount; x++)
 												{
 													XlsxDrawTxBody_r rr = p.rs[x];

@@ -266,11 +266,11 @@ namespace JalvoRia.ExcelCreator.Xlsx
 					dataValidation._operator = (DataValidationOperator)ST_DataValidationOperatorType.GetIndex(ct_dataValidation._operator.value);
 
 				if (XlsxBaseAttr.IsValid(ct_dataValidation.allowBlank))
-					dataValidation.allowBlank = Convert.ToInt32(ct_dataValidation.allowBlank.value);
+					dataValidation.allowBlank = Convert.ToInt32(XmlConvert.ToBoolean(ct_dataValidation.allowBlank.value));
 				if (XlsxBaseAttr.IsValid(ct_dataValidation.showInputMessage))
-					dataValidation.showInputMessage = Convert.ToInt32(ct_dataValidation.showInputMessage.value);
+					dataValidation.showInputMessage = Convert.ToInt32(XmlConvert.ToBoolean(ct_dataValidation.showInputMessage.value));
 				if (XlsxBaseAttr.IsValid(ct_dataValidation.showErrorMessage))
-					dataValidation.showErrorMessage = Convert.ToInt32(ct_dataValidation.showErrorMessage.value);
+					dataValidation.showErrorMessage = Convert.ToInt32(XmlConvert.ToBoolean(ct_dataValidation.showErrorMessage.value));
 
 				if (XlsxBaseAttr.IsValid(ct_dataValidation.promptTitle))
 					dataValidation.promptTitle = ct_dataValidation.promptTitle.value;
@@ -490,7 +490,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 					int dxfId = XlsxBaseAttr.IsValid(ct_cfRule.dxfId) ? Convert.ToInt32(ct_cfRule.dxfId.value) : -1;
 					conditionalFormattingRule.dxf = GetFormatting(dxfId);
 
-					conditionalFormattingRule.stopIfTrue = XlsxBaseAttr.IsValid(ct_cfRule.stopIfTrue) ? Convert.ToInt32(ct_cfRule.stopIfTrue.value) : -1;
+					conditionalFormattingRule.stopIfTrue = XlsxBaseAttr.IsValid(ct_cfRule.stopIfTrue) ? Convert.ToInt32(XmlConvert.ToBoolean(ct_cfRule.stopIfTrue.value)) : -1;
 					conditionalFormattingRule._operator = XlsxBaseAttr.IsValid(ct_cfRule._operator) ?  ST_ConditionalFormattingOperatorType.GetIndex(ct_cfRule._operator.value) : -1;
 					conditionalFormattingRule.priority = XlsxBaseAttr.IsValid(ct_cfRule.priority) ? Convert.ToInt32(ct_cfRule.priority.value) : -1;
 
@@ -520,15 +520,15 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			{
 				if (ct_dxf.font.b != null)
 				{
-					formatting.b = XlsxBaseAttr.IsValid(ct_dxf.font.b.val) ? Convert.ToInt32(ct_dxf.font.b.val.value) : 1;
+					formatting.b = XlsxBaseAttr.IsValid(ct_dxf.font.b.val) ? Convert.ToInt32(XmlConvert.ToBoolean(ct_dxf.font.b.val.value)) : 1;
 				}
 				if (ct_dxf.font.i != null)
 				{
-					formatting.i = XlsxBaseAttr.IsValid(ct_dxf.font.i.val) ? Convert.ToInt32(ct_dxf.font.i.val.value) : 1;
+					formatting.i = XlsxBaseAttr.IsValid(ct_dxf.font.i.val) ? Convert.ToInt32(XmlConvert.ToBoolean(ct_dxf.font.i.val.value)) : 1;
 				}
 				if (ct_dxf.font.strike != null)
 				{
-					formatting.strike = XlsxBaseAttr.IsValid(ct_dxf.font.strike.val) ? Convert.ToInt32(ct_dxf.font.strike.val.value) : 1;
+					formatting.strike = XlsxBaseAttr.IsValid(ct_dxf.font.strike.val) ? Convert.ToInt32(XmlConvert.ToBoolean(ct_dxf.font.strike.val.value)) : 1;
 				}
 				if (ct_dxf.font.u != null)
 				{

@@ -427,7 +427,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
             drawObj.ln.cmpd = drawValue.lineStyle >> 4;
             drawObj.ln.isNoFill = drawValue.islnNoFill;
 
-            if (!SetShapePosition(xlsxBookInfo.xlsxSheetData, ref drawObj, rect, sxOffset, syOffset, exOffset, eyOffset, width, height))
+            if (!SetShapePosition(xlsxSheetData, ref drawObj, rect, sxOffset, syOffset, exOffset, eyOffset, width, height))
             {
                 SetError(ErrorNo.DrawError);
                 return;

@@ -184,10 +184,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 for (int i = 0; rc.X + i <= _MAX_COLUMN; i++)
                 {
                     tmpWidth = -1;
-                    this.xlsxBookInfo.xlsxSheetData.GetColWidth(rc.X + i, ref tmpWidth);
+                    sheetData.GetColWidth(rc.X + i, ref tmpWidth);
                     if (tmpWidth < 0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref tmpWidth);
+                        sheetData.GetColWidth(-1, ref tmpWidth);
                         if (tmpWidth < 0)
                         {
                             tmpWidth = GetDefaultColWidth() / 256.0;
@@ -218,10 +218,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 {
                     // 幅、列の取得
                     tmpWidth = -1;
-                    this.xlsxBookInfo.xlsxSheetData.GetColWidth(col, ref tmpWidth);
+                    sheetData.GetColWidth(col, ref tmpWidth);
                     if (tmpWidth < 0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref tmpWidth);
+                        sheetData.GetColWidth(-1, ref tmpWidth);
                         if (tmpWidth < 0)
                         {
                             tmpWidth = GetDefaultColWidth() / 256.0;
@@ -275,10 +275,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 for (int i = 0; rc.Width + i <= _MAX_COLUMN; i++)
                 {
                     tmpWidth = -1;
-                    this.xlsxBookInfo.xlsxSheetData.GetColWidth(rc.Width + i, ref tmpWidth);
+                    sheetData.GetColWidth(rc.Width + i, ref tmpWidth);
                     if (tmpWidth < 0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref tmpWidth);
+                        sheetData.GetColWidth(-1, ref tmpWidth);
                         if (tmpWidth < 0)
                         {
                             tmpWidth = GetDefaultColWidth() / 256.0;
@@ -301,10 +301,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
             else
             {
                 tmpWidth = -1;
-                this.xlsxBookInfo.xlsxSheetData.GetColWidth(rc.Width, ref tmpWidth);
+                sheetData.GetColWidth(rc.Width, ref tmpWidth);
                 if (tmpWidth < 0)
                 {
-                    this.xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref tmpWidth);
+                    sheetData.GetColWidth(-1, ref tmpWidth);
                     if (tmpWidth < 0)
                     {
                         tmpWidth = GetDefaultColWidth() / 256.0;
@@ -319,10 +319,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 for (int j = 0; rc.Y + j <= _MAX_ROW; j++)
                 {
                     double pixPerLine = 0;
-                    Boolean tmpRet = this.xlsxBookInfo.xlsxSheetData.GetRowHeight(rc.Y + j, ref pixPerLine);
+                    Boolean tmpRet = sheetData.GetRowHeight(rc.Y + j, ref pixPerLine);
                     if (tmpRet != true && pixPerLine <=0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref pixPerLine);
+                        sheetData.GetRowHeight(-1, ref pixPerLine);
                     }
 
                     double lineHeight = pixPerLine * 96 / 72;
@@ -347,10 +347,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 for (row = drawValue.from.row; pixHeight < h; row++)
                 {
                     double pixPerLine = 0;
-                    Boolean tmpRet = this.xlsxBookInfo.xlsxSheetData.GetRowHeight(row, ref pixPerLine);
+                    Boolean tmpRet = sheetData.GetRowHeight(row, ref pixPerLine);
                     if (tmpRet != true && pixPerLine <= 0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref pixPerLine);
+                        sheetData.GetRowHeight(-1, ref pixPerLine);
                     }
 
                     double lineHeight = pixPerLine * 96 / 72;
@@ -400,10 +400,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 for (int j = 0; rc.Height + j <= _MAX_ROW; j++)
                 {
                     double pixPerLine = 0;
-                    Boolean tmpRet = this.xlsxBookInfo.xlsxSheetData.GetRowHeight(rc.Height + j, ref pixPerLine);
+                    Boolean tmpRet = sheetData.GetRowHeight(rc.Height + j, ref pixPerLine);
                     if (tmpRet != true && pixPerLine <= 0)
                     {
-                        this.xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref pixPerLine);
+                        sheetData.GetRowHeight(-1, ref pixPerLine);
                     }
 
                     double lineHeight = pixPerLine * 96 / 72;
@@ -423,10 +423,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
             else
             {
                 double pixPerLine = 0;
-                Boolean tmpRet = this.xlsxBookInfo.xlsxSheetData.GetRowHeight(rc.Height, ref pixPerLine);
+                Boolean tmpRet = sheetData.GetRowHeight(rc.Height, ref pixPerLine);
                 if (tmpRet != true && pixPerLine <= 0)
                 {
-                    this.xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref pixPerLine);
+                    sheetData.GetRowHeight(-1, ref pixPerLine);
                 }
                 double lineHeight = pixPerLine * 96 / 72;
                 drawValue.to.rowOff = (int)(lineHeight * 9525);
