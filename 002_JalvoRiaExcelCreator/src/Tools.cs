@@ -53,6 +53,14 @@ namespace JalvoRia.ExcelCreator
         }
 
         /// <summary>
+        /// value / divisor を四捨五入する（0.5 は 0 から遠い方へ）
+        /// </summary>
+        public static int Round5(double value, double divisor)
+        {
+            return (int)System.Math.Round(value / divisor, System.MidpointRounding.AwayFromZero);
+        }
+
+        /// <summary>
         /// 文字列の先頭の整数を返す（C の _wtoi と同じく、数字でない文字で終わり、数字がなければ 0）
         /// </summary>
         public static int wtoi(string s)

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Collections.Generic;
 using JalvoRia.ExcelCreator;
+using ImageType = JalvoRia.PDF.Objects.ImageObject.ImageType;
 
 namespace JalvoRia.ExcelCreator.Xlsx
 {
@@ -71,6 +72,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			// This constructor leaves excelFileName null, so SavePDF passes null to the document.
 			this.xlsxCore = xlsxCore;
 			document = new Document();
+			document.XlsxCore = xlsxCore;
 			document.ExcelFileType=ExcelFileType.Excel2007;
 		}
 
@@ -334,12 +336,12 @@ namespace JalvoRia.ExcelCreator.Xlsx
             // writing stage.
             view.PDFPageSaved += view_PDFPageSaved;
 
-			view.SavePDF(saveStream, pageCount);
+			ErrorNo result = view.SavePDF(saveStream, pageCount);
 
 			// The work file is deleted after one successful save, so a second save from a stream
 			// source reads a deleted file.
 			DeleteWorkFile();
-			return ErrorNo.NOERROR;
+			return result;
 		}
 
 		private int SetViewData(View view)

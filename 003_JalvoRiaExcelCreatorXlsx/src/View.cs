@@ -10,6 +10,7 @@ using System.Runtime.InteropServices;
 using JalvoRia.ExcelCreator;
 using JalvoRia.PDF;
 using JalvoRia.PDF.Objects;
+using ImageType = JalvoRia.PDF.Objects.ImageObject.ImageType;
 #endregion
 
 namespace JalvoRia.ExcelCreator.Xlsx
@@ -2247,7 +2248,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
               }
               else
               {
-                Bitmap b = ViewGraphics.ResizeEmfToBmpBinary(SL.shapeObject.oleImage, wdrawRect.Width, wdrawRect.Height);
+                byte[] b = ViewGraphics.ResizeEmfToBmpBinary(SL.shapeObject.oleImage, wdrawRect.Width, wdrawRect.Height);
                 g.DrawImage(b, typeof(Bitmap), wdrawRect);
               }
             }

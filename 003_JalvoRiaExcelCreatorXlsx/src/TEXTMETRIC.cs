@@ -1,0 +1,32 @@
+using System.Runtime.InteropServices;
+
+namespace JalvoRia.ExcelCreator.Xlsx
+{
+	/// <summary>
+	/// フォントの寸法（Win32 の TEXTMETRIC、論理単位）
+	/// </summary>
+	[StructLayout(LayoutKind.Sequential, CharSet = CharSet.Auto)]
+	public struct TEXTMETRIC
+	{
+		public int tmHeight;
+		public int tmAscent;
+		public int tmDescent;
+		public int tmInternalLeading;
+		public int tmExternalLeading;
+		public int tmAveCharWidth;
+		public int tmMaxCharWidth;
+		public int tmWeight;
+		public int tmOverhang;
+		public int tmDigitizedAspectX;
+		public int tmDigitizedAspectY;
+		public char tmFirstChar;
+		public char tmLastChar;
+		public char tmDefaultChar;
+		public char tmBreakChar;
+		public byte tmItalic;
+		public byte tmUnderlined;
+		public byte tmStruckOut;
+		public byte tmPitchAndFamily;
+		public byte tmCharSet;
+	}
+}
