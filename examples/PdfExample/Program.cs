@@ -15,7 +15,7 @@ class Program
 		string pdf = Path.GetFullPath(args.Length > 1 ? args[1] : "example.pdf");
 		string xlsx = Path.ChangeExtension(pdf, ".xlsx");
 
-		XlsxCore book = new XlsxCore(800912677);
+		XlsxCreator book = new XlsxCreator();
 		if (book.OpenBookEmbed(xlsx, File.ReadAllBytes(template)) != 0)
 		{
 			Console.Error.WriteLine("OpenBookEmbed: " + book.ErrorNo);
