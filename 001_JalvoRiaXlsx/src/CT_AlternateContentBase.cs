@@ -106,10 +106,10 @@ namespace JalvoRia.Xlsx
 					}
 				}
 			}
-			int.TryParse(col.nodeValue, out rc.col);
-			int.TryParse(colOff.nodeValue, out rc.colOff);
-			int.TryParse(row.nodeValue, out rc.row);
-			int.TryParse(rowOff.nodeValue, out rc.rowOff);
+			if (col != null) int.TryParse(col.nodeValue, out rc.col);
+			if (colOff != null) int.TryParse(colOff.nodeValue, out rc.colOff);
+			if (row != null) int.TryParse(row.nodeValue, out rc.row);
+			if (rowOff != null) int.TryParse(rowOff.nodeValue, out rc.rowOff);
 			return true;
 		}
 	}
@@ -867,7 +867,7 @@ namespace JalvoRia.Xlsx
 						case "x14:formula1":
 							GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_formula>(ref formula1, reader);
 							break;
-						case "xm:xm_sqref":
+						case "xm:sqref":
 							GET_ELEMNTDATA_MACRO_CHILD_NODE<CT_xm_sqref>(ref xm_sqref, reader);
 							break;
 						case "xm_sqref":
