@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Xml;
 
 namespace JalvoRia.Xlsx
@@ -430,7 +431,7 @@ class CT_color : XlsxBase {
 
         if (XlsxBaseAttr.IsValid(tint)) {
             double doubleValue;
-            double.TryParse(tint.value, out doubleValue);
+            double.TryParse(tint.value, NumberStyles.Float, CultureInfo.InvariantCulture, out doubleValue);
             colorDefine.Set_tint(doubleValue);
         }
     }
@@ -823,7 +824,7 @@ class FontDefine {
         s.sz = this.sz;
         s.u = this.u;
         s.vertAlign = this.vertAlign;
-        s.col = this.col;
+        this.col.CopyTo(ref s.col);
     }
 }
 class FontKey {
@@ -849,10 +850,10 @@ class FillDefine {
     internal ColorDefine bgcol = new ColorDefine();
     internal void CopyTo(ref FillDefine s) {
         if (s == null) { return; }
-        s.bgcol = this.bgcol;
+        this.bgcol.CopyTo(ref s.bgcol);
         s.bottom = this.bottom;
         s.degree = this.degree;
-        s.fgcol = this.fgcol;
+        this.fgcol.CopyTo(ref s.fgcol);
         s.gradientFillType = this.gradientFillType;
         s.imageId = this.imageId;
         s.left = this.left;
