@@ -124,19 +124,19 @@ namespace JalvoRia.Xlsx
             { int.TryParse(textRotation.value, out this.alignmentKey.textRotation);}
 
             if (XlsxBaseAttr.IsValid(wrapText))
-            { this.alignmentKey.wrapText = 1;}
+            { this.alignmentKey.wrapText = (wrapText.value == "1" || wrapText.value == "true") ? 1 : 0;}
 
             if (XlsxBaseAttr.IsValid(shrinkToFit))
-            { this.alignmentKey.shrinkToFit = 1;}
+            { this.alignmentKey.shrinkToFit = (shrinkToFit.value == "1" || shrinkToFit.value == "true") ? 1 : 0;}
 
             if (XlsxBaseAttr.IsValid(mergeCell))
-            { this.alignmentKey.mergeCell = 1;}
+            { this.alignmentKey.mergeCell = (mergeCell.value == "1" || mergeCell.value == "true") ? 1 : 0;}
 
             if (XlsxBaseAttr.IsValid(readingOrder))
             { int.TryParse(readingOrder.value, out this.alignmentKey.readingOrder);}
 
             if (XlsxBaseAttr.IsValid(justifyLastLine))
-            { this.alignmentKey.justifyLastLine = 1;}
+            { this.alignmentKey.justifyLastLine = (justifyLastLine.value == "1" || justifyLastLine.value == "true") ? 1 : 0;}
 
             if (XlsxBaseAttr.IsValid(relativeIndent))
             { int.TryParse(relativeIndent.value, out this.alignmentKey.relativeIndent);}
