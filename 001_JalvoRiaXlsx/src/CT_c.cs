@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Xml;
 using System.Text;
+using System.Globalization;
 using JalvoRia.ExcelCreator;
 
 namespace JalvoRia.Xlsx
@@ -207,9 +208,11 @@ namespace JalvoRia.Xlsx
 			rx = cell.rx;
 			ry = cell.ry;
 			internals = cell.internals;
-			r = new XlsxBaseAttr();
-			r.name = cell.r.name;
-			r.value = cell.r.value;
+			if (cell.r != null) {
+				r = new XlsxBaseAttr();
+				r.name = cell.r.name;
+				r.value = cell.r.value;
+			}
 			vMode = cell.vMode;
 			vValue = cell.vValue;
 			if (XlsxBaseAttr.IsValid(cell.t)) {
@@ -423,7 +426,7 @@ namespace JalvoRia.Xlsx
 			} else {
 				cellValue.valueType = XlsxCellValueType.Double;
 
-				double.TryParse(v, out cellValue.dblVal);
+				double.TryParse(v, NumberStyles.Float, CultureInfo.InvariantCulture, out cellValue.dblVal);
 			}
 #endregion
 			cellValue.strVal = v;
@@ -559,7 +562,7 @@ namespace JalvoRia.Xlsx
 				break;
 			case XlsxCellValueType.Double:
 				this.v = CreateValue(true);
-				this.v.nodeValue = cellValue.dblVal.ToString();
+				this.v.nodeValue = cellValue.dblVal.ToString("R", CultureInfo.InvariantCulture);
 				break;
 			case XlsxCellValueType.String:
 				if (t == null) {
