@@ -45,6 +45,13 @@ namespace JalvoRia.Xlsx
 				}
 				reader.MoveToElement();
 			}
+			if (!reader.IsEmptyElement)
+			{
+				int depth = reader.Depth;
+				while (reader.Read() && !(reader.NodeType == XmlNodeType.EndElement && reader.Depth == depth))
+				{
+				}
+			}
 			return true;
 		}
 	}
