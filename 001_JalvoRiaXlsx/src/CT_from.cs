@@ -105,10 +105,10 @@ namespace JalvoRia.Xlsx
 					}
 				}
 			}
-			int.TryParse(col.nodeValue, out drawRect.col);
-			int.TryParse(colOff.nodeValue, out drawRect.colOff);
-			int.TryParse(row.nodeValue, out drawRect.row);
-			int.TryParse(rowOff.nodeValue, out drawRect.rowOff);
+			int.TryParse(col?.nodeValue, out drawRect.col);
+			int.TryParse(colOff?.nodeValue, out drawRect.colOff);
+			int.TryParse(row?.nodeValue, out drawRect.row);
+			int.TryParse(rowOff?.nodeValue, out drawRect.rowOff);
 			return true;
 		}
 
