@@ -545,7 +545,7 @@ namespace JalvoRia.Xlsx
                 row.customHeight = new XlsxBaseAttr();
             }
             bool flag = !XlsxBaseAttr.IsValid(row.ht);
-            row.ht.value = rowHeight.ToString();
+            row.ht.value = rowHeight.ToString(System.Globalization.CultureInfo.InvariantCulture);
             bool flag2 = !XlsxBaseAttr.IsValid(row.customHeight);
             row.customHeight.value = "1";
             if (flag)
