@@ -153,7 +153,7 @@ namespace JalvoRia.Xlsx
                                 item.orgTblNo = (uint) i;
                             }
                         }
-                        if (string.IsNullOrEmpty(item.s) && (node.deleteTable != null))
+                        if ((node != null) && string.IsNullOrEmpty(item.s) && (node.deleteTable != null))
                         {
                             int deleteCount = node.deleteTable.deleteList.Count;
                             if (deleteCount > 0)
