@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.Xml;
 
 
@@ -396,7 +397,7 @@ namespace JalvoRia.Xlsx{
 					return true;
 				}
 				else {
-					double.TryParse(column.width.value, out colWidth);
+					double.TryParse(column.width.value, NumberStyles.Float, CultureInfo.InvariantCulture, out colWidth);
 					return true;
 				}
 			}
@@ -461,12 +462,12 @@ namespace JalvoRia.Xlsx{
 			if (pageMargins.header == null) { pageMargins.header = new XlsxBaseAttr(); }
 			if (pageMargins.footer == null) { pageMargins.footer = new XlsxBaseAttr(); }
 
-			if (left   >= 0) { pageMargins.left.value   = left.ToString(); }
-			if (right  >= 0) { pageMargins.right.value  = right.ToString(); }
-			if (top    >= 0) { pageMargins.top.value    = top.ToString(); }
-			if (bottom >= 0) { pageMargins.bottom.value = bottom.ToString(); }
-			if (header >= 0) { pageMargins.header.value = header.ToString(); }
-			if (footer >= 0) { pageMargins.footer.value = footer.ToString(); }
+			if (left   >= 0) { pageMargins.left.value   = left.ToString(CultureInfo.InvariantCulture); }
+			if (right  >= 0) { pageMargins.right.value  = right.ToString(CultureInfo.InvariantCulture); }
+			if (top    >= 0) { pageMargins.top.value    = top.ToString(CultureInfo.InvariantCulture); }
+			if (bottom >= 0) { pageMargins.bottom.value = bottom.ToString(CultureInfo.InvariantCulture); }
+			if (header >= 0) { pageMargins.header.value = header.ToString(CultureInfo.InvariantCulture); }
+			if (footer >= 0) { pageMargins.footer.value = footer.ToString(CultureInfo.InvariantCulture); }
 
 			if (pageMargins.left.value == null)   { pageMargins.left.value = "0.7874"; }
 			if (pageMargins.right.value == null)  { pageMargins.right.value = "0.7874"; }
@@ -510,22 +511,22 @@ namespace JalvoRia.Xlsx{
 			}
 
 			if (XlsxBaseAttr.IsValid(pageMargins.left)){
-				double.TryParse(pageMargins.left.value, out left);
+				double.TryParse(pageMargins.left.value, NumberStyles.Float, CultureInfo.InvariantCulture, out left);
 			}
 			if (XlsxBaseAttr.IsValid(pageMargins.right)){
-				double.TryParse(pageMargins.right.value, out right);
+				double.TryParse(pageMargins.right.value, NumberStyles.Float, CultureInfo.InvariantCulture, out right);
 			}
 			if (XlsxBaseAttr.IsValid(pageMargins.top)){
-				double.TryParse(pageMargins.top.value, out top);
+				double.TryParse(pageMargins.top.value, NumberStyles.Float, CultureInfo.InvariantCulture, out top);
 			}
 			if (XlsxBaseAttr.IsValid(pageMargins.bottom)){
-				double.TryParse(pageMargins.bottom.value, out bottom);
+				double.TryParse(pageMargins.bottom.value, NumberStyles.Float, CultureInfo.InvariantCulture, out bottom);
 			}
 			if (XlsxBaseAttr.IsValid(pageMargins.header)){
-				double.TryParse(pageMargins.header.value, out header);
+				double.TryParse(pageMargins.header.value, NumberStyles.Float, CultureInfo.InvariantCulture, out header);
 			}
 			if (XlsxBaseAttr.IsValid(pageMargins.footer)){
-				double.TryParse(pageMargins.footer.value, out footer);
+				double.TryParse(pageMargins.footer.value, NumberStyles.Float, CultureInfo.InvariantCulture, out footer);
 			}
 
 			return true;
