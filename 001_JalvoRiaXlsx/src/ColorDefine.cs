@@ -28,22 +28,22 @@ namespace JalvoRia.Xlsx{
             int i;
             UInt32 flgs = item1.validFlgs - item2.validFlgs;
 
-            i = (int)flgs;
+            i = item1.validFlgs.CompareTo(item2.validFlgs);
             if(flgs != 0) {
                 return i;
             }
             flgs = item1.indexed - item2.indexed;
-            i = (int)flgs;
+            i = item1.indexed.CompareTo(item2.indexed);
             if(flgs != 0) {
                 return i;
             }
             flgs = item1.rgb - item2.rgb;
-            i = (int)flgs;
+            i = item1.rgb.CompareTo(item2.rgb);
             if(flgs != 0) {
                 return i;
             }
             flgs = item1.theme - item2.theme;
-            i = (int)flgs;
+            i = item1.theme.CompareTo(item2.theme);
             if(flgs != 0) {
                 return i;
             }
