@@ -77,6 +77,14 @@ namespace JalvoRia.Xlsx{
                 item = s.gsLst[i];
                 this.gsLst.Add(item);
             }
+            this.rotWithShape = s.rotWithShape;
+            this.lin_Valid = s.lin_Valid;
+            this.lin_ang = s.lin_ang;
+            this.lin_scaled = s.lin_scaled;
+            this.path = s.path;
+            this.path_fillToRect = s.path_fillToRect;
+            this.flip = s.flip;
+            this.tileRect = s.tileRect;
             return this;
         }
     }
