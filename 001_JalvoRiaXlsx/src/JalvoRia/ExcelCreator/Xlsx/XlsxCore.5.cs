@@ -149,7 +149,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                     else
                     {
                         string s = xlsCt_col.width.value;
-                        num3 = (int)(double.Parse(s) * 256.0);
+                        num3 = (int)(double.Parse(s, System.Globalization.CultureInfo.InvariantCulture) * 256.0);
                     }
                     for (int l = xlsCt_col.internalMin; l <= xlsCt_col.internalMax; l++)
                     {
