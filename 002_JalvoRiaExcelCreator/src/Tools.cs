@@ -88,8 +88,8 @@ namespace JalvoRia.ExcelCreator
         /// 表示形式（最初のセクション）からセルのデータタイプを決める
         /// </summary>
         /// <param name="format">表示形式</param>
-        /// <param name="dataType">セルの値の種類（0:値なし それ以外:数値）</param>
-        /// <returns>0:文字列（'@'、値なし） 1:数値 2:日付 3:時刻</returns>
+        /// <param name="dataType">セルの値の種類（0:値なし 1:数値 5:エラー）</param>
+        /// <returns>日付・時刻の書式なら 2:日付 3:時刻、'@' なら 0、それ以外は dataType</returns>
         public static int GetDataType(string format, int dataType)
         {
             string s = format.Replace("General", "");
@@ -184,7 +184,7 @@ namespace JalvoRia.ExcelCreator
             {
                 return 3;
             }
-            return dataType == 0 ? 0 : 1;
+            return dataType;
         }
     }
 }

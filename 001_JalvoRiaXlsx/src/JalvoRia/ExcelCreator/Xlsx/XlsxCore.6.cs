@@ -54,13 +54,13 @@ namespace JalvoRia.ExcelCreator.Xlsx
 					{
 						dataType = 0;
 					}
-					else if (xlsxCellValue.valueType == XlsxCellValueType.Double)
+					else if (xlsxCellValue.valueType == XlsxCellValueType.Error)
 					{
-						dataType = 2;
+						dataType = 5;
 					}
 					else
 					{
-						dataType = 3;
+						dataType = 1;
 					}
 					CT_xf ct_xf = xlsxBookInfo.xlsxBookData.GetXf(xlsxCellValue.xfno);
 					if (ct_xf != null)
