@@ -308,6 +308,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
             set
             {
                 if (IsValid() == false) return;
+                if (xlsxBookInfo.xlsxSheetData == null) { SetError(ErrorNo.cmErrorStream); return; }
                 xlsxBookInfo.xlsxSheetData.SetChangeRefSheetFlg(value);
             }
         }
@@ -492,6 +493,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 {
                     newHeight = ((int)(xlsxBookInfo.defaultFontPoint + 6)) * 0.75;
                 }
+                if (xlsxBookInfo.xlsxSheetData == null) { SetError(ErrorNo.cmErrorStream); return; }
                 xlsxBookInfo.xlsxSheetData.SetRowHeight(-1, newHeight);
             }
         }
