@@ -330,7 +330,7 @@ namespace JalvoRia.Ole
 			{
 				return false;
 			}
-			memoryStream = new MemoryStream(buffer, true);
+			memoryStream = new MemoryStream(buffer, 0, buffer.Length, true, true);
 			isIrregularSeek = false;
 			return true;
 		} 
@@ -358,10 +358,12 @@ namespace JalvoRia.Ole
 			}
 			if (memoryStream.Length > 0)
 			{
-				uint pos = (uint) memoryStream.Position;
+				uint pos = (uint) memoryStream.Length;
 				uint written = 0;
+				long newPosition;
 				try
 				{
+					stream.Seek(0, (uint) STREAM_SEEK_SET, out newPosition);
 					stream.Write(memoryStream.GetBuffer(), pos, out written);
 				}
 				catch
