@@ -307,7 +307,8 @@ namespace JalvoRia.Xlsx
                 return null;
             }
 
-            string tmpDir = System.IO.Path.GetDirectoryName(newName) + "/";
+            string tmpDir = System.IO.Path.GetDirectoryName(newName);
+            tmpDir = string.IsNullOrEmpty(tmpDir) ? "" : tmpDir + "/";
             string tmpFileName = System.IO.Path.GetFileName(newName);
             if (string.Compare(newName, 0, "../", 0, 3) == 0)
             {
