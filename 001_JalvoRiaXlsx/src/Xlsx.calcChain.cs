@@ -266,7 +266,7 @@ namespace JalvoRia.Xlsx
 
 					// 次の重複を探す
 					idx = this.BinarySearch(key, SearchMode.FindOnly, this.searchTable);
-					if (idx < 0)
+					if (idx < 0 || !deleteMode)
 					{
 						// 計算式を記録する
 						if (entryCell != null)
@@ -278,6 +278,11 @@ namespace JalvoRia.Xlsx
 						return (c.orgTblNo);
 					}
 				}
+			}
+
+			if (deleteMode)
+			{
+				return (-1);
 			}
 
 			// 追加要素を作る
