@@ -246,6 +246,8 @@ namespace JalvoRia.Xlsx
             if (string.IsNullOrEmpty(newSheet.name.value))
             {
                 newSheet.name.value = CreateNewSheetName();
+                for (var n = workbook.sheets.maxSheetId; SelectSheet(newSheet.name.value) != null; )
+                    newSheet.name.value = string.Format("Sheet{0}", ++n);
             }
 
             if (xlsxSheetData.xmlsEntry != null)
@@ -1118,7 +1120,7 @@ namespace JalvoRia.Xlsx
                 {
                     CT_c2 tempNode = (CT_c2)xlsxCalcChain.calcChain.mainNodeList[i];
                     if (tempNode.internali != sheetIndex)
-                        break;
+                        continue;
                     CT_c formulaCell = tempNode.formulaCell;
                     if (formulaCell != null && formulaCell.f != null && formulaCell.f.internalsi == sharedIndex && formulaCell.f.rsx >= 0)
                     {
@@ -2077,7 +2079,7 @@ namespace JalvoRia.Xlsx
                 if (sheetNo >= 0)
                 {
                     refValue.isInvalidSheetName = false;
-                    refValue.sheetNo = sheetNo;
+                    refValue.sheetNo = sheetDataList.IndexOf(searchTable[sheetNo]);
                 }
             }
             return XlsxShared.A1toXYW(areaRef, ref refValue.sx, ref refValue.sy, ref refValue.ex, ref refValue.ey, ref refValue.sflg, ref refValue.eflg);

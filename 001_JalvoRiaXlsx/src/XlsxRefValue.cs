@@ -5,7 +5,7 @@ namespace JalvoRia.Xlsx
 	/// </summary>
 	internal class XlsxRefValue
 	{
-		internal int sheetNo;					// シート検索テーブルの位置（なければ -1）
+		internal int sheetNo;					// シート番号（なければ -1）
 		internal bool isInvalidSheetName;
 		internal int sx;
 		internal int sy;
