@@ -23,7 +23,10 @@ namespace JalvoRia.Xlsx
             {
                 if (disposing)
                 {
-                    this.calcChain.Dispose();
+                    if (this.calcChain != null)
+                    {
+                        this.calcChain.Dispose();
+                    }
                     this.calcChain = null;
                 }
                 this.disposed = true;
