@@ -22,7 +22,10 @@ namespace JalvoRia.Xlsx
             {
                 if (disposing)
                 {
-                    this.Properties.Dispose();
+                    if (this.Properties != null)
+                    {
+                        this.Properties.Dispose();
+                    }
                     this.Properties = null;
                 }
                 this.disposed = true;
