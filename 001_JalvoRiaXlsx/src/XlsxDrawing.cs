@@ -554,11 +554,11 @@ namespace JalvoRia.Xlsx
             }
             if (XlsxBaseAttr.IsValid(xfrm.flipH) == true)
             {
-                drawValue.isFlipH = (Int32.Parse(xfrm.flipH.value) == 0 ? false : true);
+                drawValue.isFlipH = (xfrm.flipH.value == "1" || xfrm.flipH.value == "true");
             }
             if (XlsxBaseAttr.IsValid(xfrm.flipV) == true)
             {
-                drawValue.isFlipV = (Int32.Parse(xfrm.flipV.value) == 0 ? false : true);
+                drawValue.isFlipV = (xfrm.flipV.value == "1" || xfrm.flipV.value == "true");
             }
             if (xfrm.off != null)
             {
