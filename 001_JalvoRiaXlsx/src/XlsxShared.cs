@@ -69,6 +69,11 @@ namespace JalvoRia.Xlsx
             char  c;
             int position = 0;
 
+            if (A1String.Length == 0)
+            {
+                return false;
+            }
+
             if (A1String[position] == '$')
             {
                 position++;
@@ -81,6 +86,10 @@ namespace JalvoRia.Xlsx
             /////////////////////////////////
             // 列の解析
             ////////////////////////////////
+            if (position >= endindex)
+            {
+                return false;
+            }
             c = A1String[position];
 
             while (position < endindex && (c = A1String[position]) >= 'A')
@@ -133,6 +142,11 @@ namespace JalvoRia.Xlsx
             {
                 position++;
                 relativFlg = relativFlg ^ 1;
+            }
+
+            if (position >= endindex)
+            {
+                return false;
             }
 
             if (A1String[position] < '1' || A1String[position] > '9')
@@ -618,7 +632,7 @@ namespace JalvoRia.Xlsx
                 if (!relativeFileName.Contains("/xl/"))
                     return relativeFileName;
                 else
-                    return "/xl/" + relativeFileName.Substring(4);
+                    return "xl/" + relativeFileName.Substring(4);
             }
         }
 
@@ -667,6 +681,10 @@ namespace JalvoRia.Xlsx
                 {
                     return true;
                 }
+            }
+            if (sx1 <= ex2 && sx2 <= ex1 && sy1 <= ey2 && sy2 <= ey1)
+            {
+                return true;
             }
             return false;
         }
