@@ -23,7 +23,10 @@ namespace JalvoRia.Xlsx
             {
                 if (disposing)
                 {
-                    this.sst.Dispose();
+                    if (this.sst != null)
+                    {
+                        this.sst.Dispose();
+                    }
                     this.sst = null;
                 }
                 this.disposed = true;
