@@ -277,9 +277,13 @@ namespace JalvoRia.Xlsx
 			{
 				if (cd.colList[i] != null)
 				{
-					cd.colList[i].min = sx + i;
-					cd.colList[i].max = sx + i;
+					int orgMin = cd.colList[i].min;
+					int orgMax = cd.colList[i].max;
+					cd.colList[i].min = orgMin - cd.sx + sx;
+					cd.colList[i].max = orgMax - cd.sx + sx;
 					CreateColumn(cd.colList[i]);
+					cd.colList[i].min = orgMin;
+					cd.colList[i].max = orgMax;
 				}
 			}
 
@@ -1250,7 +1254,8 @@ namespace JalvoRia.Xlsx
 					double.TryParse(rowSel.ht.value, out rowHeight);
 					return true;
 				}
-				if (XlsxBaseAttr.IsValid(worksheet.sheetFormatPr.zeroHeight) &&
+				if (worksheet.sheetFormatPr != null &&
+					XlsxBaseAttr.IsValid(worksheet.sheetFormatPr.zeroHeight) &&
 					worksheet.sheetFormatPr.zeroHeight.value == "1")
 				{
 					double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, out rowHeight);
@@ -1694,6 +1699,8 @@ namespace JalvoRia.Xlsx
 			{
 				return "";
 			}
+			int tx = sx;
+			int ty = sy;
 			bool checkFlg = start(sx, sy);
 			int maxSharedId = worksheet.sheetData.maxSharedIndex;
 			char[] sharedCheckList = new char[maxSharedId + 1];
@@ -1703,7 +1710,7 @@ namespace JalvoRia.Xlsx
 				CT_row rowClass = null;
 				CT_c cellClass = null;
 				checkFlg = next(ref sx, ref sy, ref rowClass, ref cellClass);
-				if (!checkFlg)
+				if (!checkFlg || sx != tx || sy != ty)
 				{
 					break;
 				}
