@@ -7,9 +7,9 @@ namespace JalvoRia.Xlsx
     {
         public int Compare(XlsxStr item1, XlsxStr item2)
         {
-            if (item2.r == 1)
+            if ((item2.r == 1) != (item1.r == 1))
             {
-                return 1;
+                return (item2.r == 1) ? 1 : -1;
             }
             int result = string.Compare(item1.s, item2.s, StringComparison.Ordinal);
             if (result != 0)
