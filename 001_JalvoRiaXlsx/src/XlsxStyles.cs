@@ -23,7 +23,10 @@ namespace JalvoRia.Xlsx
             {
                 if (disposing)
                 {
-                    this.styleSheet.Dispose();
+                    if (this.styleSheet != null)
+                    {
+                        this.styleSheet.Dispose();
+                    }
                     this.styleSheet = null;
                 }
                 this.disposed = true;
