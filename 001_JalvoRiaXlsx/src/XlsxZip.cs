@@ -172,6 +172,8 @@ namespace JalvoRia.Xlsx
 			for (int i =0; i < count; i ++) {
 				if (xmlsEntry [i].xlsxXml.temporaryFile != null) {
 					if (ZipAppendFromFile (zipFile, (int)xmlsEntry [i].fileInfo.compression_method, xmlsEntry [i].fullName, xmlsEntry [i].xlsxXml.temporaryFile.GetFileName ()) == false) {
+						zipFile.zipClose (null);
+						return (false);
 					}
 				}
 				else {
@@ -182,7 +184,10 @@ namespace JalvoRia.Xlsx
 						xmlsEntry [i].fileData		=Encoding.UTF8.GetBytes (hem.ToString ());
 						xmlsEntry [i].fileDataSize	=(uint)xmlsEntry [i].fileData.Length;
 					}
-					ZipAppendFromMemory (zipFile, (int)xmlsEntry [i].fileInfo.compression_method, xmlsEntry [i].fullName, xmlsEntry [i].fileData, xmlsEntry [i].fileDataSize);
+					if (ZipAppendFromMemory (zipFile, (int)xmlsEntry [i].fileInfo.compression_method, xmlsEntry [i].fullName, xmlsEntry [i].fileData, xmlsEntry [i].fileDataSize) == false) {
+						zipFile.zipClose (null);
+						return (false);
+					}
 				}
 			}
 
