@@ -41,10 +41,10 @@ namespace JalvoRia.ExcelCreator
         static string[] ssPlace2 = new string[]{
             "", "拾", "百", "阡", "萬", "拾", "百", "阡", "億", "拾", "百", "阡", "兆", "拾", "百", "阡"};
         static string[] ssNum1 ={
-            "","一", "二", "三", "四", "五", "六", "七", "八", "九","十"
+            "\x3007","一", "二", "三", "四", "五", "六", "七", "八", "九","十"
         };
         static string[] ssNum2 ={
-            "","壱", "弐", "参", "四", "伍", "六", "七", "八", "九","拾"
+            "\x3007","壱", "弐", "参", "四", "伍", "六", "七", "八", "九","拾"
         };
         static string[] ssNum3 ={
             "０", "１", "２", "３", "４", "５", "６", "７", "８", "９"
@@ -2121,10 +2121,10 @@ namespace JalvoRia.ExcelCreator
             }
             else
             {
-                if( sourceString[0] == '\x02' ){
+                if( sourceString.Length > 0 && sourceString[0] == '\x02' ){
                     sourceString = sourceString.Replace("\x0002", "");
                 }
-                if( sourceString[0] == '\x01' ){
+                if( sourceString.Length > 0 && sourceString[0] == '\x01' ){
                     sourceString = sourceString.Replace("\x0001", "");
                 }
                 if( formatNo >= 41 && formatNo <= 44 ){
@@ -2694,7 +2694,7 @@ namespace JalvoRia.ExcelCreator
                 {
                     break;
                 }
-                else if (sourceString[i] <= '9' && sourceString[i] >= '0' || sourceString[i] == '.')
+                else if (sourceString[i] <= '9' && sourceString[i] >= '0' || sourceString[i] == '.' || sourceString[i] == '-')
                 {
                     wd[j++] = sourceString[i];
                 }
