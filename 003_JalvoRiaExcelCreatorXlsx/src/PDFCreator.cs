@@ -8,7 +8,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 {
 	/// <summary>
 	/// Converts one workbook to PDF; a stream source is first copied to a work file, which is
-	/// deleted after a save or on dispose.
+	/// deleted after a save that asks for it, or on dispose.
 	/// </summary>
 	public class PDFCreator : IDisposable
 	{
@@ -265,8 +265,11 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			{
 				return ErrorNo.ERROR_CANT_OPEN_FILE;
 			}
-			// The file stream is handed to SavePDF and not closed here.
-			return SavePDF(saveStream, false);
+			// The file stream is handed to SavePDF and closed here when it returns.
+			using (saveStream)
+			{
+				return SavePDF(saveStream, false);
+			}
 		}
 
 		public ErrorNo SaveAs(string fileName, bool delete)
@@ -284,7 +287,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			{
 				return ErrorNo.ERROR_CANT_OPEN_FILE;
 			}
-			return SavePDF(saveStream, delete);
+			using (saveStream)
+			{
+				return SavePDF(saveStream, delete);
+			}
 		}
 
 		public ErrorNo SaveAs(Stream saveStream)
@@ -338,9 +344,12 @@ namespace JalvoRia.ExcelCreator.Xlsx
 
 			ErrorNo result = view.SavePDF(saveStream, pageCount);
 
-			// The work file is deleted after one successful save, so a second save from a stream
-			// source reads a deleted file.
-			DeleteWorkFile();
+			// The work file is deleted after a successful save only when delete is true; otherwise
+			// it stays for a later save or dispose.
+			if (delete)
+			{
+				DeleteWorkFile();
+			}
 			return result;
 		}
 
