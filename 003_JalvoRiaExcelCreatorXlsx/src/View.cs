@@ -466,6 +466,19 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			// ベースファイルを作成
 			PDF.Writer pdfWriter = new PDF.Writer( pdfDocument, stream);
 
+			// 暗号化
+			if (!string.IsNullOrEmpty(document.PDFOwnerPassword) 
+					|| !string.IsNullOrEmpty(document.PDFUserPassword))
+			{
+				pdfDocument.Encrypt = new EncryptObject();
+				pdfDocument.Encrypt.OwnerPassword = document.PDFOwnerPassword;
+				pdfDocument.Encrypt.UserPassword = document.PDFUserPassword;
+				pdfDocument.Encrypt.PDFEncryptionType = document.PDFEncryptionType;
+				pdfDocument.Encrypt.PDFPermit = document.PDFPermit;
+				pdfDocument.Encrypt.MakeKey();
+				// Encryption raises the file header to PDF 1.4.
+				pdfDocument.Version = "1.4";
+			}
 			// 書誌情報を設定
 			pdfDocument.Info.Title		  = document.PDFTitle;
 			pdfDocument.Info.Author			= document.PDFAuthor;
@@ -483,10 +496,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			// ページ数を計算
       int i;
 			int max = 0;
-			for (i = 0; i < fileCount; i++)
+			for (i = 0; i < Math.Min(fileCount, 1); i++)
 			{
-				// Both loops read document.ViewData[page] rather than [i], so max is fileCount
-				// times that one sheet's page count.
+				// Both loops read document.ViewData[page] and run at most once, so max is that
+				// one sheet's page count.
 				ViewData viewData = document.ViewData[page];
 				if (i == 0 || viewData.dataCount != 0 || viewData.shapeCount != 0 || viewData.isVisible)
 				{
@@ -498,10 +511,9 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			int now = 1;
 			bool stop = false;
 
-			for (i = 0; i < fileCount; i++)
+			for (i = 0; i < Math.Min(fileCount, 1); i++)
 			{
-				// Every pass renders the same sheet, so the loop writes the page's sheet fileCount
-				// times in a row, and now keeps rising across the passes.
+				// The loop runs at most once, so the page's sheet is written a single time.
 				now = SavePage( g, pdfDocument, page, now, max, pdfWriter, ref stop);
 				if (stop)
 				{
