@@ -459,7 +459,7 @@ class CT_color : XlsxBase {
         }
         if ((colorDefine.validFlgs & ColorDefine.KEY_VALID_tint) != 0) {
             if (tint == null) tint = new XlsxBaseAttr();
-            tint.value = string.Format("{0:f17}", colorDefine.tint);
+            tint.value = string.Format(CultureInfo.InvariantCulture, "{0:f17}", colorDefine.tint);
             LearnAttribute("tint", null, tint);
         }
     }

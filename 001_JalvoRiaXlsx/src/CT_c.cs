@@ -401,7 +401,7 @@ namespace JalvoRia.Xlsx
 					cellValue.s = this.f.nodeValue;
 					cellValue.valueType = XlsxCellValueType.Double;
 
-					double.TryParse(v, out cellValue.dblVal);
+					double.TryParse(v, NumberStyles.Float, CultureInfo.InvariantCulture, out cellValue.dblVal);
 
 					return true;
 				} else if (this.f.t != null) {
@@ -410,7 +410,7 @@ namespace JalvoRia.Xlsx
 						cellValue.s = ((CT_worksheet)parent.parent.parent).xlsxSheetData.GetSharedFormulaString(rx, ry);
 						cellValue.valueType = XlsxCellValueType.Double;
 
-						double.TryParse(v, out cellValue.dblVal);
+						double.TryParse(v, NumberStyles.Float, CultureInfo.InvariantCulture, out cellValue.dblVal);
 
 						return true;
 					}
@@ -579,7 +579,7 @@ namespace JalvoRia.Xlsx
 				this.f.LoadCtrlString();
 				if (false == cellValue.isNonValueTag) {
 					this.v = CreateValue(true);
-					this.v.nodeValue = cellValue.dblVal.ToString();
+					this.v.nodeValue = cellValue.dblVal.ToString("R", CultureInfo.InvariantCulture);
 				}
 				break;
 			case XlsxCellValueType.FormulaS:

@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.Xml;
 
 namespace JalvoRia.Xlsx
@@ -128,7 +129,7 @@ namespace JalvoRia.Xlsx
 					RemoveAttribute("hidden");
 					hidden = null;
 				}
-				width = SetAttribute(width, "width", columnKey.width.ToString());
+				width = SetAttribute(width, "width", columnKey.width.ToString(CultureInfo.InvariantCulture));
 				customWidth = SetAttribute(customWidth, "customWidth", "1");
 			}
 			if (columnKey.style >= 0)

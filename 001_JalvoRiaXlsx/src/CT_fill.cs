@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.Xml;
 
 namespace JalvoRia.Xlsx
@@ -104,11 +105,11 @@ namespace JalvoRia.Xlsx
 			if (gradientFill != null)
 			{
 				if (XlsxBaseAttr.IsValid(gradientFill.type)) { fillKey.attr.gradientFillType = ST_GradientType.GetIndex(gradientFill.type.value);}
-				if (XlsxBaseAttr.IsValid(gradientFill.left)) { double.TryParse(gradientFill.left.value, out fillKey.attr.left);}
-				if (XlsxBaseAttr.IsValid(gradientFill.right)) { double.TryParse(gradientFill.right.value, out fillKey.attr.right);}
-				if (XlsxBaseAttr.IsValid(gradientFill.top)) { double.TryParse(gradientFill.top.value, out fillKey.attr.top);}
-				if (XlsxBaseAttr.IsValid(gradientFill.bottom)) { double.TryParse(gradientFill.bottom.value, out fillKey.attr.bottom);}
-				if (XlsxBaseAttr.IsValid(gradientFill.degree)) { double.TryParse(gradientFill.degree.value, out fillKey.attr.degree);}
+				if (XlsxBaseAttr.IsValid(gradientFill.left)) { double.TryParse(gradientFill.left.value, NumberStyles.Float, CultureInfo.InvariantCulture, out fillKey.attr.left);}
+				if (XlsxBaseAttr.IsValid(gradientFill.right)) { double.TryParse(gradientFill.right.value, NumberStyles.Float, CultureInfo.InvariantCulture, out fillKey.attr.right);}
+				if (XlsxBaseAttr.IsValid(gradientFill.top)) { double.TryParse(gradientFill.top.value, NumberStyles.Float, CultureInfo.InvariantCulture, out fillKey.attr.top);}
+				if (XlsxBaseAttr.IsValid(gradientFill.bottom)) { double.TryParse(gradientFill.bottom.value, NumberStyles.Float, CultureInfo.InvariantCulture, out fillKey.attr.bottom);}
+				if (XlsxBaseAttr.IsValid(gradientFill.degree)) { double.TryParse(gradientFill.degree.value, NumberStyles.Float, CultureInfo.InvariantCulture, out fillKey.attr.degree);}
 			}
 
 			return true;
@@ -179,25 +180,25 @@ namespace JalvoRia.Xlsx
                 ct_gradientFill.type.value = ST_GradientType.GetName(fillDefine.gradientFillType);
                 ct_gradientFill.LearnAttribute("type", null, ct_gradientFill.type, false, -1);
 
-                string workstring = string.Format("{0:f9}", fillDefine.left);
+                string workstring = string.Format(CultureInfo.InvariantCulture, "{0:f9}", fillDefine.left);
                 if (ct_gradientFill.left == null)
                 { ct_gradientFill.left = new XlsxBaseAttr();}
                 ct_gradientFill.left.value = workstring;
                 ct_gradientFill.LearnAttribute("left", null, ct_gradientFill.left, false, -1);
 
-                workstring = string.Format("{0:f9}", fillDefine.right);
+                workstring = string.Format(CultureInfo.InvariantCulture, "{0:f9}", fillDefine.right);
                 if (ct_gradientFill.right == null)
                 { ct_gradientFill.right = new XlsxBaseAttr();}
                 ct_gradientFill.right.value = workstring;
                 ct_gradientFill.LearnAttribute("right", null, ct_gradientFill.right, false, -1);
 
-                workstring = string.Format("{0:f9}", fillDefine.top);
+                workstring = string.Format(CultureInfo.InvariantCulture, "{0:f9}", fillDefine.top);
                 if (ct_gradientFill.top == null)
                 { ct_gradientFill.top = new XlsxBaseAttr();}
                 ct_gradientFill.top.value = workstring;
                 ct_gradientFill.LearnAttribute("top", null, ct_gradientFill.top, false, -1);
 
-                workstring = string.Format("{0:f9}", fillDefine.bottom);
+                workstring = string.Format(CultureInfo.InvariantCulture, "{0:f9}", fillDefine.bottom);
                 if (ct_gradientFill.bottom == null)
                 { ct_gradientFill.bottom = new XlsxBaseAttr();}
                 ct_gradientFill.bottom.value = workstring;
@@ -205,7 +206,7 @@ namespace JalvoRia.Xlsx
 
                 if (fillDefine.degree != 0)
                 {
-                    workstring = string.Format("{0:f9}", fillDefine.degree);
+                    workstring = string.Format(CultureInfo.InvariantCulture, "{0:f9}", fillDefine.degree);
                     if (ct_gradientFill.degree == null)
                     { ct_gradientFill.degree = new XlsxBaseAttr();}
                     ct_gradientFill.degree.value = workstring;

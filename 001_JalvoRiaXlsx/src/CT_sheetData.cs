@@ -510,7 +510,7 @@ namespace JalvoRia.Xlsx
             }
             if (XlsxBaseAttr.IsValid(row.ht))
             {
-                double.TryParse(row.ht.value, out rowHeight);
+                double.TryParse(row.ht.value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out rowHeight);
                 return true;
             }
             return false;

@@ -1819,8 +1819,8 @@ namespace JalvoRia.Xlsx
             }
             if (fontPoint > 0)
             {
-                ctFont.sz.val.value = fontPoint.ToString();
-                ctFont14.sz.val.value = ((fontPoint + 1) / 2).ToString();
+                ctFont.sz.val.value = fontPoint.ToString(CultureInfo.InvariantCulture);
+                ctFont14.sz.val.value = ((fontPoint + 1) / 2).ToString(CultureInfo.InvariantCulture);
                 ctFont.fontKey.attr.sz = fontPoint;
                 ctFont14.fontKey.attr.sz = ((fontPoint + 1) / 2);
                 update = true;

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Text;
 using JalvoRia.ExcelCreator;
 
@@ -244,7 +245,7 @@ namespace JalvoRia.Xlsx
 					}
 					if (XlsxBaseAttr.IsValid(srcCol.width))
 					{
-						double.TryParse(srcCol.width.value, out newCol.width);
+						double.TryParse(srcCol.width.value, NumberStyles.Float, CultureInfo.InvariantCulture, out newCol.width);
 					}
 
 					cd.colList.Add(newCol);
@@ -1229,7 +1230,7 @@ namespace JalvoRia.Xlsx
 					}
 					else
 					{
-						double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, out rowHeight);
+						double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, NumberStyles.Float, CultureInfo.InvariantCulture, out rowHeight);
 					}
 					return true;
 				}
@@ -1251,14 +1252,14 @@ namespace JalvoRia.Xlsx
 				// Row height
 				if (XlsxBaseAttr.IsValid(rowSel.ht))
 				{
-					double.TryParse(rowSel.ht.value, out rowHeight);
+					double.TryParse(rowSel.ht.value, NumberStyles.Float, CultureInfo.InvariantCulture, out rowHeight);
 					return true;
 				}
 				if (worksheet.sheetFormatPr != null &&
 					XlsxBaseAttr.IsValid(worksheet.sheetFormatPr.zeroHeight) &&
 					worksheet.sheetFormatPr.zeroHeight.value == "1")
 				{
-					double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, out rowHeight);
+					double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, NumberStyles.Float, CultureInfo.InvariantCulture, out rowHeight);
 					return true;
 				}
 			}
@@ -1283,7 +1284,7 @@ namespace JalvoRia.Xlsx
 				{
 					creFlg = false;
 				}
-				worksheet.sheetFormatPr.defaultRowHeight.value = rowHeight.ToString();
+				worksheet.sheetFormatPr.defaultRowHeight.value = rowHeight.ToString(CultureInfo.InvariantCulture);
 				if (creFlg)
 				{
 					worksheet.sheetFormatPr.LearnAttribute(
@@ -1312,7 +1313,7 @@ namespace JalvoRia.Xlsx
 						colWidth = -1.0;
 						return false;
 					}
-					double.TryParse(worksheet.sheetFormatPr.defaultColWidth.value, out colWidth);
+					double.TryParse(worksheet.sheetFormatPr.defaultColWidth.value, NumberStyles.Float, CultureInfo.InvariantCulture, out colWidth);
 					return true;
 				}
 				colWidth = -1.0;
@@ -1343,7 +1344,7 @@ namespace JalvoRia.Xlsx
 				{
 					creFlg = false;
 				}
-				worksheet.sheetFormatPr.defaultColWidth.value = colWidth.ToString();
+				worksheet.sheetFormatPr.defaultColWidth.value = colWidth.ToString(CultureInfo.InvariantCulture);
 				if (creFlg)
 				{
 					worksheet.sheetFormatPr.LearnAttribute(

@@ -333,7 +333,7 @@ namespace JalvoRia.ExcelCreator
                     {
                         patternCol = true;
                         source = GetDoubleString(fmtList[i].Substring(col_start + 3));
-                        if (dblValue <= double.Parse(source))
+                        if (dblValue <= double.Parse(source, CultureInfo.InvariantCulture))
                         {
                             break;
                         }
@@ -345,7 +345,7 @@ namespace JalvoRia.ExcelCreator
                     {
                         patternCol = true;
                         source = GetDoubleString(fmtList[i].Substring(col_start + 3));
-                        if (dblValue >= double.Parse(source))
+                        if (dblValue >= double.Parse(source, CultureInfo.InvariantCulture))
                         {
                             break;
                         }
@@ -357,7 +357,7 @@ namespace JalvoRia.ExcelCreator
                     {
                         patternCol = true;
                         source = GetDoubleString(fmtList[i].Substring(col_start + 2));
-                        if (dblValue < double.Parse(source))
+                        if (dblValue < double.Parse(source, CultureInfo.InvariantCulture))
                         {
                             break;
                         }
@@ -369,7 +369,7 @@ namespace JalvoRia.ExcelCreator
                     {
                         patternCol = true;
                         source = GetDoubleString(fmtList[i].Substring(col_start + 2));
-                        if (dblValue > double.Parse(source))
+                        if (dblValue > double.Parse(source, CultureInfo.InvariantCulture))
                         {
                             break;
                         }
@@ -381,7 +381,7 @@ namespace JalvoRia.ExcelCreator
                     {
                         patternCol = true;
                         source = GetDoubleString(fmtList[i].Substring(col_start + 2));
-                        if (dblValue == double.Parse(source))
+                        if (dblValue == double.Parse(source, CultureInfo.InvariantCulture))
                         {
                             break;
                         }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Globalization;
 using System.IO.Compression;
 using System.Xml;
 using System.Xml.Serialization;
@@ -421,7 +422,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 						double d = 0.0;
 						if (ct_dataValidation.formula1 != null)
 						{
-							if (double.TryParse(ct_dataValidation.formula1.nodeValue, out d))
+							if (double.TryParse(ct_dataValidation.formula1.nodeValue, NumberStyles.Float, CultureInfo.InvariantCulture, out d))
 								dataValidation.min = d;
 							else
 								dataValidation.data = new string[] { ct_dataValidation.formula1.nodeValue };
@@ -429,7 +430,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
 
 						if (ct_dataValidation.formula2 != null)
 						{
-							if (double.TryParse(ct_dataValidation.formula2.nodeValue, out d))
+							if (double.TryParse(ct_dataValidation.formula2.nodeValue, NumberStyles.Float, CultureInfo.InvariantCulture, out d))
 								dataValidation.max = d;
 							else if(dataValidation.data != null && ct_dataValidation.formula1 != null)
 								dataValidation.data = new string[] { ct_dataValidation.formula1.nodeValue, ct_dataValidation.formula2.nodeValue };

@@ -214,7 +214,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                         continue;
                     }
                     string s = cT_row.ht.value;
-                    rowHeight[cT_row.ry] = (int)(double.Parse(s) * 100.0);
+                    rowHeight[cT_row.ry] = (int)(double.Parse(s, System.Globalization.CultureInfo.InvariantCulture) * 100.0);
                 }
             }
         }
