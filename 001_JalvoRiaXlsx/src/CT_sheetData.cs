@@ -131,7 +131,7 @@ namespace JalvoRia.Xlsx
             row.LearnAttribute("r", null, row.r, flag, -1);
             row.LearnAttribute("spans", null, row.spans, flag, -1);
             CT_worksheet parent = (CT_worksheet) base.parent;
-            if (!flag && ((parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight != null) && (parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "1")))
+            if (!flag && ((parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight != null) && (parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "1" || parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "true")))
             {
                 if (!XlsxBaseAttr.IsValid(row.ht))
                 {
@@ -503,7 +503,7 @@ namespace JalvoRia.Xlsx
             {
                 return false;
             }
-            if (XlsxBaseAttr.IsValid(row.hidden))
+            if (XlsxBaseAttr.IsValid(row.hidden) && (row.hidden.value == "1" || row.hidden.value == "true"))
             {
                 rowHeight = 0.0;
                 return true;

@@ -392,7 +392,7 @@ namespace JalvoRia.Xlsx{
 			}
 
 			if (XlsxBaseAttr.IsValid(column.width)){
-				if (XlsxBaseAttr.IsValid(column.hidden)){
+				if (XlsxBaseAttr.IsValid(column.hidden) && (column.hidden.value == "1" || column.hidden.value == "true")){
 					colWidth = 0;
 					return true;
 				}
@@ -643,10 +643,10 @@ namespace JalvoRia.Xlsx{
 				return false;
 			}
 
-			if (XlsxBaseAttr.IsValid(printOptions.horizontalCentered) && string.Compare(printOptions.horizontalCentered.value, "1") == 0){
+			if (XlsxBaseAttr.IsValid(printOptions.horizontalCentered) && (printOptions.horizontalCentered.value == "1" || printOptions.horizontalCentered.value == "true")){
 				centerMode |= 1;
 			}
-			if (XlsxBaseAttr.IsValid(printOptions.verticalCentered) && string.Compare(printOptions.verticalCentered.value, "1") == 0){
+			if (XlsxBaseAttr.IsValid(printOptions.verticalCentered) && (printOptions.verticalCentered.value == "1" || printOptions.verticalCentered.value == "true")){
 				centerMode |= 2;
 			}
 

@@ -1223,7 +1223,7 @@ namespace JalvoRia.Xlsx
 					worksheet.sheetFormatPr.defaultRowHeight.value != null)
 				{
 					if (XlsxBaseAttr.IsValid(worksheet.sheetFormatPr.zeroHeight) &&
-						worksheet.sheetFormatPr.zeroHeight.value == "1" &&
+						(worksheet.sheetFormatPr.zeroHeight.value == "1" || worksheet.sheetFormatPr.zeroHeight.value == "true") &&
 						(!ignoreZeroHeight))
 					{
 						rowHeight = 0;
@@ -1244,7 +1244,7 @@ namespace JalvoRia.Xlsx
 					return false;
 				}
 				// Row hidden
-				if (XlsxBaseAttr.IsValid(rowSel.hidden))
+				if (XlsxBaseAttr.IsValid(rowSel.hidden) && (rowSel.hidden.value == "1" || rowSel.hidden.value == "true"))
 				{
 					rowHeight = 0;
 					return true;
@@ -1257,7 +1257,7 @@ namespace JalvoRia.Xlsx
 				}
 				if (worksheet.sheetFormatPr != null &&
 					XlsxBaseAttr.IsValid(worksheet.sheetFormatPr.zeroHeight) &&
-					worksheet.sheetFormatPr.zeroHeight.value == "1")
+					(worksheet.sheetFormatPr.zeroHeight.value == "1" || worksheet.sheetFormatPr.zeroHeight.value == "true"))
 				{
 					double.TryParse(worksheet.sheetFormatPr.defaultRowHeight.value, NumberStyles.Float, CultureInfo.InvariantCulture, out rowHeight);
 					return true;
@@ -2246,7 +2246,7 @@ namespace JalvoRia.Xlsx
 			int iVal = 0;
 			if (XlsxBaseAttr.IsValid(tmp.tabSelected))
 			{
-				int.TryParse(tmp.tabSelected.value, out iVal);
+				iVal = (tmp.tabSelected.value == "1" || tmp.tabSelected.value == "true") ? 1 : 0;
 			}
 			if (iVal == 1)
 			{
@@ -2270,7 +2270,7 @@ namespace JalvoRia.Xlsx
 			int iVal = 0;
 			if (XlsxBaseAttr.IsValid(tmp.tabSelected))
 			{
-				int.TryParse(tmp.tabSelected.value, out iVal);
+				iVal = (tmp.tabSelected.value == "1" || tmp.tabSelected.value == "true") ? 1 : 0;
 			}
 			if ((iVal == 0 && isTabSelect == false) ||
 				(iVal == 1 && isTabSelect == true))
@@ -2620,7 +2620,7 @@ namespace JalvoRia.Xlsx
 			if (worksheet.sheetProtection != null &&
 				XlsxBaseAttr.IsValid(worksheet.sheetProtection.sheet))
 			{
-				if (worksheet.sheetProtection.sheet.value == "1")
+				if (worksheet.sheetProtection.sheet.value == "1" || worksheet.sheetProtection.sheet.value == "true")
 				{
 					return true;
 				}
@@ -2664,11 +2664,11 @@ namespace JalvoRia.Xlsx
 						newKeys.protectionKey.valid = 1;
 						if (XlsxBaseAttr.IsValid(xf.protection.locked))
 						{
-							int.TryParse(xf.protection.locked.value, out newKeys.protectionKey.locked);
+							newKeys.protectionKey.locked = (xf.protection.locked.value == "1" || xf.protection.locked.value == "true") ? 1 : 0;
 						}
 						if (XlsxBaseAttr.IsValid(xf.protection.hidden))
 						{
-							int.TryParse(xf.protection.hidden.value, out newKeys.protectionKey.hidden);
+							newKeys.protectionKey.hidden = (xf.protection.hidden.value == "1" || xf.protection.hidden.value == "true") ? 1 : 0;
 						}
 					}
 					switch (changeMode)

@@ -575,9 +575,9 @@ namespace JalvoRia.ExcelCreator.Xlsx
 			if (ct_dxf.protection != null)
 			{
 				if (XlsxBaseAttr.IsValid(ct_dxf.protection.hidden))
-					Int16.TryParse(ct_dxf.protection.hidden.value, out formatting.fHidden);
+					formatting.fHidden = (short)((ct_dxf.protection.hidden.value == "1" || ct_dxf.protection.hidden.value == "true") ? 1 : 0);
 				if (XlsxBaseAttr.IsValid(ct_dxf.protection.locked))
-					Int16.TryParse(ct_dxf.protection.locked.value, out formatting.fLocked);
+					formatting.fLocked = (short)((ct_dxf.protection.locked.value == "1" || ct_dxf.protection.locked.value == "true") ? 1 : 0);
 			}
 
 			if (ct_dxf.border != null)

@@ -704,10 +704,10 @@ namespace JalvoRia.ExcelCreator.Xlsx
             if (xf.protection != null)
             {
                 if (XlsxBaseAttr.IsValid(xf.protection.hidden))
-                    short.TryParse(xf.protection.hidden.value, out attr.fHidden);
+                    attr.fHidden = (short)((xf.protection.hidden.value == "1" || xf.protection.hidden.value == "true") ? 1 : 0);
 
                 if (XlsxBaseAttr.IsValid(xf.protection.locked))
-                    short.TryParse(xf.protection.locked.value, out attr.fLocked);
+                    attr.fLocked = (short)((xf.protection.locked.value == "1" || xf.protection.locked.value == "true") ? 1 : 0);
             }
 
             attr.cIndent = (short)key.alignmentKey.indent;

@@ -142,7 +142,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 JalvoRia.Xlsx.CT_col xlsCt_col = xlsxBookInfo.xlsxSheetData.GetCol(i2);
                 if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(xlsCt_col.width))
                 {
-                    if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(xlsCt_col.hidden))
+                    if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(xlsCt_col.hidden) && (xlsCt_col.hidden.value == "1" || xlsCt_col.hidden.value == "true"))
                     {
                         num3 = 0;
                     }
@@ -202,13 +202,13 @@ namespace JalvoRia.ExcelCreator.Xlsx
             for (int i = 0; i < num6; i++)
             {
                 JalvoRia.Xlsx.CT_row cT_row = xlsxBookInfo.xlsxSheetData.GetRow(i);
-                if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.hidden) || JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.ht))
+                if ((JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.hidden) && (cT_row.hidden.value == "1" || cT_row.hidden.value == "true")) || JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.ht))
                 {
                     if (row <= cT_row.ry)
                     {
                         continue;
                     }
-                    if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.hidden))
+                    if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.hidden) && (cT_row.hidden.value == "1" || cT_row.hidden.value == "true"))
                     {
                         rowHeight[cT_row.ry] = 0;
                         continue;
