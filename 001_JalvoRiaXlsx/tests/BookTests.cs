@@ -82,7 +82,7 @@ namespace JalvoRia.Xlsx.Tests
 			}
 		}
 
-		// LibreOffice writes <fileVersion appName="Calc"/> without lastEdited and no theme part.
+		// LibreOffice writes <fileVersion appName="Calc"/> without lastEdited, no theme part, and hidden="false" on every row.
 		[Fact]
 		public void LibreOfficeWorkbook_OpensTakesANewSheetAndSaves()
 		{
@@ -90,6 +90,7 @@ namespace JalvoRia.Xlsx.Tests
 			{
 				Assert.Equal("a", s.Book.Pos(0, 0).Str);
 				Assert.Equal(2, s.Book.Pos(1, 1).Long);
+				Assert.Equal(12.8, s.Book.GetRowHeight(0));
 				s.Book.AddSheet(1, -1);
 				Assert.Equal(ErrorNo.NoError, s.Book.ErrorNo);
 				s.Book.SheetNo = 1;

@@ -60,6 +60,28 @@ namespace JalvoRia.Xlsx.Tests
 			}
 		}
 
+		// A comma-decimal culture still writes and reads numbers in the file's own form.
+		[Fact]
+		public void Values_UnderACommaDecimalCulture_KeepTheFilesNumberForm()
+		{
+			var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+			System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+			try
+			{
+				using (var s = TestBook.Open(TestBook.Template()))
+				{
+					s.Book.Pos(0, 0).Func2("3/2", 1.5);
+					TestBook.Reopen(s);
+					Assert.Contains("<v>1.5</v>", TestBook.Part(s.File, "xl/worksheets/sheet1.xml"));
+					Assert.Equal(1.5, s.Book.Pos(0, 0).Value);
+				}
+			}
+			finally
+			{
+				System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+			}
+		}
+
 		[Fact]
 		public void Borders_BoxesMergesAndFonts_ReadBack()
 		{
