@@ -111,27 +111,27 @@ namespace JalvoRia.Xlsx
                 r = new XlsxBaseAttr(),
                 spans = new XlsxBaseAttr()
             };
-            bool flag = sourceRow != null;
-            if (flag)
+            bool isCopy = sourceRow != null;
+            if (isCopy)
             {
                 row.Copy(sourceRow);
-                foreach (CT_c _c in row.mainNodeList)
+                foreach (CT_c cell in row.mainNodeList)
                 {
-                    _c.ry = sy;
-                    if (_c.r == null)
+                    cell.ry = sy;
+                    if (cell.r == null)
                     {
-                        _c.r = new XlsxBaseAttr();
+                        cell.r = new XlsxBaseAttr();
                     }
-                    _c.r.value = new XlsxShared.Cells(_c.rx, _c.ry).GetName();
+                    cell.r.value = new XlsxShared.Cells(cell.rx, cell.ry).GetName();
                 }
             }
             row.SetParent(this, "row");
             row.ry = sy;
             row.r.value = (row.ry + 1).ToString();
-            row.LearnAttribute("r", null, row.r, flag, -1);
-            row.LearnAttribute("spans", null, row.spans, flag, -1);
+            row.LearnAttribute("r", null, row.r, isCopy, -1);
+            row.LearnAttribute("spans", null, row.spans, isCopy, -1);
             CT_worksheet parent = (CT_worksheet) base.parent;
-            if (!flag && ((parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight != null) && (parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "1" || parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "true")))
+            if (!isCopy && ((parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight != null) && (parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "1" || parent.xlsxSheetData.worksheet.sheetFormatPr.customHeight.value == "true")))
             {
                 if (!XlsxBaseAttr.IsValid(row.ht))
                 {
@@ -143,8 +143,8 @@ namespace JalvoRia.Xlsx
                 row.customHeight = new XlsxBaseAttr {
                     value = "1"
                 };
-                row.LearnAttribute("ht", null, row.ht, flag, -1);
-                row.LearnAttribute("customHeight", null, row.customHeight, flag, -1);
+                row.LearnAttribute("ht", null, row.ht, isCopy, -1);
+                row.LearnAttribute("customHeight", null, row.customHeight, isCopy, -1);
             }
             base.SortedAddChild(row, null);
             base.SetModify();
@@ -208,11 +208,11 @@ namespace JalvoRia.Xlsx
                 return false;
             }
             this.read_row_index = index;
-            CT_c container = new CT_c {
+            CT_c key = new CT_c {
                 rx = sx
             };
             CT_row row = (CT_row) base.mainNodeList[this.read_row_index];
-            this.read_col_index = row.BinarySearch(container, SearchMode.FindOfStartPos, null);
+            this.read_col_index = row.BinarySearch(key, SearchMode.FindOfStartPos, null);
             if (this.read_col_index < 0)
             {
                 this.read_col_index = 0x7fffffff;
@@ -222,22 +222,22 @@ namespace JalvoRia.Xlsx
 
         internal bool next(ref int sx, ref int sy, ref CT_row row, ref CT_c cell)
         {
-            int mainChildCount = base.GetMainChildCount();
-            while (this.read_row_index < mainChildCount)
+            int rowCount = base.GetMainChildCount();
+            while (this.read_row_index < rowCount)
             {
-                CT_row row2 = (CT_row) base.mainNodeList[this.read_row_index];
-                int num2 = row2.GetMainChildCount();
-                if (this.read_col_index >= num2)
+                CT_row readRow = (CT_row) base.mainNodeList[this.read_row_index];
+                int cellCount = readRow.GetMainChildCount();
+                if (this.read_col_index >= cellCount)
                 {
                     this.read_col_index = 0;
                 }
                 else
                 {
-                    CT_c _c = (CT_c) row2.mainNodeList[this.read_col_index];
-                    sy = _c.ry;
-                    sx = _c.rx;
-                    row = row2;
-                    cell = _c;
+                    CT_c c = (CT_c) readRow.mainNodeList[this.read_col_index];
+                    sy = c.ry;
+                    sx = c.rx;
+                    row = readRow;
+                    cell = c;
                     this.read_col_index++;
                     return true;
                 }
@@ -249,31 +249,31 @@ namespace JalvoRia.Xlsx
 
         internal bool GetLastPos(ref int sx, ref int sy, bool dataOnly, bool xOnly)
         {
-            int num = -1;
-            int num2 = -1;
-            bool flag = this.start(0, 0);
-            while (flag)
+            int lastX = -1;
+            int lastY = -1;
+            bool found = this.start(0, 0);
+            while (found)
             {
                 CT_row row = null;
-                CT_c _c = null;
-                int num3 = 0;
-                int num4 = 0;
-                flag = this.next(ref num3, ref num4, ref row, ref _c);
-                if (flag)
+                CT_c cell = null;
+                int x = 0;
+                int y = 0;
+                found = this.next(ref x, ref y, ref row, ref cell);
+                if (found)
                 {
-                    if ((_c.vMode != 0) || ((_c.v != null) && !string.IsNullOrEmpty(_c.v.nodeValue)))
+                    if ((cell.vMode != 0) || ((cell.v != null) && !string.IsNullOrEmpty(cell.v.nodeValue)))
                     {
-                        num2 = num4;
+                        lastY = y;
                         if (xOnly)
                         {
-                            if (num3 > num)
+                            if (x > lastX)
                             {
-                                num = num3;
+                                lastX = x;
                             }
                         }
                         else
                         {
-                            num = num3;
+                            lastX = x;
                         }
                     }
                     else if (dataOnly)
@@ -282,24 +282,24 @@ namespace JalvoRia.Xlsx
                     }
                     else
                     {
-                        num2 = num4;
+                        lastY = y;
                         if (xOnly)
                         {
-                            if (num3 > num)
+                            if (x > lastX)
                             {
-                                num = num3;
+                                lastX = x;
                             }
                         }
                         else
                         {
-                            num = num3;
+                            lastX = x;
                         }
                     }
                 }
             }
-            sx = num;
-            sy = num2;
-            return (num2 >= 0);
+            sx = lastX;
+            sy = lastY;
+            return (lastY >= 0);
         }
 
         internal bool ColumnInsert(int rx, int count)
@@ -395,33 +395,33 @@ namespace JalvoRia.Xlsx
             }
             int mainChildCount = base.GetMainChildCount();
             int childIdx = -1;
-            int num4 = 0;
+            int removeCount = 0;
             while (index < mainChildCount)
             {
                 CT_row trow = (CT_row) base.mainNodeList[index];
                 if ((trow.ry + count) > 0xfffff)
                 {
                     childIdx = index;
-                    num4 = mainChildCount - index;
+                    removeCount = mainChildCount - index;
                     break;
                 }
                 trow.ry += count;
                 trow.r.value = (trow.ry + 1).ToString();
-                foreach (CT_c _c in trow.mainNodeList)
+                foreach (CT_c cell in trow.mainNodeList)
                 {
-                    _c.ry += count;
-                    if (_c.r == null)
+                    cell.ry += count;
+                    if (cell.r == null)
                     {
-                        _c.r = new XlsxBaseAttr();
+                        cell.r = new XlsxBaseAttr();
                     }
-                    _c.r.value = new XlsxShared.Cells(_c.rx, _c.ry).GetName();
-                    _c.LearnAttribute("r", null, _c.r, true, -1);
+                    cell.r.value = new XlsxShared.Cells(cell.rx, cell.ry).GetName();
+                    cell.LearnAttribute("r", null, cell.r, true, -1);
                 }
                 index++;
             }
-            if (num4 != 0)
+            if (removeCount != 0)
             {
-                this.RemoveChild(childIdx, num4);
+                this.RemoveChild(childIdx, removeCount);
             }
             base.SetModify();
             return true;
@@ -459,7 +459,7 @@ namespace JalvoRia.Xlsx
             }
             int mainChildCount = base.GetMainChildCount();
             int childIdx = -1;
-            int num4 = 0;
+            int removeCount = 0;
             while (index < mainChildCount)
             {
                 CT_row trow = (CT_row) base.mainNodeList[index];
@@ -469,28 +469,28 @@ namespace JalvoRia.Xlsx
                     {
                         childIdx = index;
                     }
-                    num4++;
+                    removeCount++;
                 }
                 else if (condense)
                 {
                     trow.r.value = ((trow.ry - count) + 1).ToString();
                     trow.ry -= count;
-                    foreach (CT_c _c in trow.mainNodeList)
+                    foreach (CT_c cell in trow.mainNodeList)
                     {
-                        _c.ry -= count;
-                        if (_c.r == null)
+                        cell.ry -= count;
+                        if (cell.r == null)
                         {
-                            _c.r = new XlsxBaseAttr();
+                            cell.r = new XlsxBaseAttr();
                         }
-                        _c.r.value = new XlsxShared.Cells(_c.rx, _c.ry).GetName();
-                        _c.LearnAttribute("r", null, _c.r, true, -1);
+                        cell.r.value = new XlsxShared.Cells(cell.rx, cell.ry).GetName();
+                        cell.LearnAttribute("r", null, cell.r, true, -1);
                     }
                 }
                 index++;
             }
-            if (num4 != 0)
+            if (removeCount != 0)
             {
-                this.RemoveChild(childIdx, num4);
+                this.RemoveChild(childIdx, removeCount);
             }
             base.SetModify();
             return true;
@@ -544,16 +544,16 @@ namespace JalvoRia.Xlsx
             {
                 row.customHeight = new XlsxBaseAttr();
             }
-            bool flag = !XlsxBaseAttr.IsValid(row.ht);
+            bool isNewHeight = !XlsxBaseAttr.IsValid(row.ht);
             row.ht.value = rowHeight.ToString(System.Globalization.CultureInfo.InvariantCulture);
-            bool flag2 = !XlsxBaseAttr.IsValid(row.customHeight);
+            bool isNewCustomHeight = !XlsxBaseAttr.IsValid(row.customHeight);
             row.customHeight.value = "1";
-            if (flag)
+            if (isNewHeight)
             {
                 row.LearnAttribute("ht", null, row.ht, false, -1);
                 row.LearnAttribute("customHeight", null, row.customHeight, false, -1);
             }
-            else if (flag2)
+            else if (isNewCustomHeight)
             {
                 row.LearnAttribute("customHeight", null, row.customHeight, false, -1);
             }
@@ -575,17 +575,17 @@ namespace JalvoRia.Xlsx
         internal void SetShapeId(int shapeId)
         {
             int count;
-            int num2 = (((shapeId / 0x400) + 1) * 0x400) + 1;
+            int firstShapeId = (((shapeId / 0x400) + 1) * 0x400) + 1;
             CT_worksheet parent = (CT_worksheet)base.parent;
             CT_controls tcontrols = parent.alternateContent.choice.controls;
-            int num4 = count = tcontrols.childNodeList.Count;
-            if (num4 > 0)
+            count = tcontrols.childNodeList.Count;
+            if (count > 0)
             {
                 for (int i = 0; i < count; i++)
                 {
                     CT_AlternateContent customClass = (CT_AlternateContent)tcontrols.childNodeList[i].customClass;
                     CT_control control = customClass.choice.control;
-                    control.shapeId.value = (num2 + i).ToString();
+                    control.shapeId.value = (firstShapeId + i).ToString();
                 }
             }
         }

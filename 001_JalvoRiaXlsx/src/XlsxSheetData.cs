@@ -396,9 +396,9 @@ namespace JalvoRia.Xlsx
 							if (tab.reference.value != null)
 							{
 								String refStr = tab.reference.value;
-								int flag1 = -1;
-								int flag2 = -1;
-								if (!XlsxShared.A1toXYW(refStr, ref tsx, ref tsy, ref tex, ref tey, ref flag1, ref flag2))
+								int sflg = -1;
+								int eflg = -1;
+								if (!XlsxShared.A1toXYW(refStr, ref tsx, ref tsy, ref tex, ref tey, ref sflg, ref eflg))
 								{
 									tsx = -1;
 								}

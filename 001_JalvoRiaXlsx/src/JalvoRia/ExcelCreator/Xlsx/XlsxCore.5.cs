@@ -86,32 +86,32 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 SetError(ErrorNo.PARAMETER);
                 return 0.0;
             }
-            double num = -1.0;
-            xlsxBookInfo.xlsxSheetData.GetColWidth(col, ref num);
-            if (num == 0.0)
+            double width = -1.0;
+            xlsxBookInfo.xlsxSheetData.GetColWidth(col, ref width);
+            if (width == 0.0)
             {
-                return num;
+                return width;
             }
-            if (num < 0.0)
+            if (width < 0.0)
             {
-                xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref num);
-                if (num < 0.0)
+                xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref width);
+                if (width < 0.0)
                 {
-                    num = GetDefaultColWidth() / 256;
+                    width = GetDefaultColWidth() / 256;
                 }
             }
-            double num2 = num;
-            if (num >= 1.625)
+            double charWidth = width;
+            if (width >= 1.625)
             {
-                num2 = num - 0.625;
+                charWidth = width - 0.625;
             }
-            else if (num > 0.0)
+            else if (width > 0.0)
             {
-                num2 = num / 1.625;
+                charWidth = width / 1.625;
             }
-            long num3 = (long)((double)num2 * 100.0 + ((!(num < 0.0)) ? 0.5 : (-0.5)));
-            num = (double)num3 / 100.0;
-            return num;
+            long rounded = (long)(charWidth * 100.0 + ((!(width < 0.0)) ? 0.5 : (-0.5)));
+            width = rounded / 100.0;
+            return width;
         }
         public void GetColWidthEx(ref int[] colWidth, int col)
         {
@@ -128,34 +128,34 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 SetError(ErrorNo.PARAMETER);
                 return;
             }
-            int i2;
-            int colCount2 = xlsxBookInfo.xlsxSheetData.GetColCount();
-            double num2 = -1.0;
-            xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref num2);
-            int num3 = (num2 >= 0.0) ? (int)(num2 * 256.0) : GetDefaultColWidth();
-            for (i2 = 0; i2 < col; i2++)
+            int i;
+            int colCount = xlsxBookInfo.xlsxSheetData.GetColCount();
+            double defaultWidth = -1.0;
+            xlsxBookInfo.xlsxSheetData.GetColWidth(-1, ref defaultWidth);
+            int width = (defaultWidth >= 0.0) ? (int)(defaultWidth * 256.0) : GetDefaultColWidth();
+            for (i = 0; i < col; i++)
             {
-                colWidth[i2] = num3;
+                colWidth[i] = width;
             }
-            for (i2 = 0; i2 < colCount2; i2++)
+            for (i = 0; i < colCount; i++)
             {
-                JalvoRia.Xlsx.CT_col xlsCt_col = xlsxBookInfo.xlsxSheetData.GetCol(i2);
+                JalvoRia.Xlsx.CT_col xlsCt_col = xlsxBookInfo.xlsxSheetData.GetCol(i);
                 if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(xlsCt_col.width))
                 {
                     if (JalvoRia.Xlsx.XlsxBaseAttr.IsValid(xlsCt_col.hidden) && (xlsCt_col.hidden.value == "1" || xlsCt_col.hidden.value == "true"))
                     {
-                        num3 = 0;
+                        width = 0;
                     }
                     else
                     {
                         string s = xlsCt_col.width.value;
-                        num3 = (int)(double.Parse(s, System.Globalization.CultureInfo.InvariantCulture) * 256.0);
+                        width = (int)(double.Parse(s, System.Globalization.CultureInfo.InvariantCulture) * 256.0);
                     }
                     for (int l = xlsCt_col.internalMin; l <= xlsCt_col.internalMax; l++)
                     {
                         if (l < col)
                         {
-                            colWidth[l] = num3;
+                            colWidth[l] = width;
                         }
                     }
                 }
@@ -172,13 +172,13 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 SetError(ErrorNo.PARAMETER);
                 return 0.0;
             }
-            double num = 0.0;
-            xlsxBookInfo.xlsxSheetData.GetRowHeight(row, ref num);
-            if (num == -1.0)
+            double height = 0.0;
+            xlsxBookInfo.xlsxSheetData.GetRowHeight(row, ref height);
+            if (height == -1.0)
             {
-                xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref num);
+                xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref height);
             }
-            return num;
+            return height;
         }
         public void GetRowHeightEx(int[] rowHeight, int row)
         {
@@ -191,15 +191,15 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 SetError(ErrorNo.PARAMETER);
                 return;
             }
-            double num5 = 0.0;
-            xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref num5, ignoreZeroHeight: true);
-            int defaultHeight = (int)(num5 * 100.0);
+            double height = 0.0;
+            xlsxBookInfo.xlsxSheetData.GetRowHeight(-1, ref height, ignoreZeroHeight: true);
+            int defaultHeight = (int)(height * 100.0);
             for (int i = 0; i < row; i++)
             {
                 rowHeight[i] = defaultHeight;
             }
-            int num6 = xlsxBookInfo.xlsxSheetData.GetRowCount();
-            for (int i = 0; i < num6; i++)
+            int rowCount = xlsxBookInfo.xlsxSheetData.GetRowCount();
+            for (int i = 0; i < rowCount; i++)
             {
                 JalvoRia.Xlsx.CT_row cT_row = xlsxBookInfo.xlsxSheetData.GetRow(i);
                 if ((JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.hidden) && (cT_row.hidden.value == "1" || cT_row.hidden.value == "true")) || JalvoRia.Xlsx.XlsxBaseAttr.IsValid(cT_row.ht))
