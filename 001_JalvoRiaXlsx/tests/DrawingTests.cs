@@ -40,11 +40,11 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void Drawings_AddedReadBackAndSaved()
 		{
-			using (T6Book b = new T6Book(T6Book.Make(new[] { Grid })))
+			using (ScratchBook b = new ScratchBook(ScratchBook.Make(new[] { Grid })))
 			{
 				XlsxCore x = b.X;
-				x.Cell("B2").AddImage(T6Book.Data("picture.png"), -1, -1, -1, -1, 96, 48, Value, 0, 0, "Pic1");
-				x.Cell("E2").AddImage(T6Book.Data("block.emf"), 5, 5, -1, -1, 100, 100, Value, 0, 0, "Meta");
+				x.Cell("B2").AddImage(ScratchBook.Data("picture.png"), -1, -1, -1, -1, 96, 48, Value, 0, 0, "Pic1");
+				x.Cell("E2").AddImage(ScratchBook.Data("block.emf"), 5, 5, -1, -1, 100, 100, Value, 0, 0, "Meta");
 				x.Cell("B8:D10").AddLine(1, -1, -1, -1, -1, -1, -1, Value, 0);
 				x.Cell("F8").AddShape(5, 3, 4, -1, -1, 80, 40, Value, 1);
 				x.Cell("B14").AddTextBox(5, "Hello box", -1, -1, -1, -1, 150, 40, Value, 0);
@@ -56,7 +56,7 @@ namespace JalvoRia.Xlsx.Tests
 				SHAPEDATA data = new SHAPEDATA();
 				SHAPEPOSITION position = new SHAPEPOSITION();
 				x.GetShapeData(1, ref data, ref position);
-				Assert.Equal(File.ReadAllBytes(T6Book.Data("block.emf")), data.image);
+				Assert.Equal(File.ReadAllBytes(ScratchBook.Data("block.emf")), data.image);
 
 				TEXTBOXINFO info = new TEXTBOXINFO();
 				Assert.False(x.GetTextBoxInfo(0, ref info));
@@ -89,7 +89,7 @@ namespace JalvoRia.Xlsx.Tests
 		[InlineData("D4:B2", -1, -1, -1, -1, -1, -1, "1+80,1+20-3+0,3+0 H V")]
 		public void ShapeAnchors_FromCellOffsets(string cell, int sx, int sy, int ex, int ey, int width, int height, string expected)
 		{
-			using (T6Book b = new T6Book(T6Book.Make(new[] { Grid })))
+			using (ScratchBook b = new ScratchBook(ScratchBook.Make(new[] { Grid })))
 			{
 				b.X.Cell(cell).AddShape(5, sx, sy, ex, ey, width, height, new DrawValue(), 0);
 				Assert.EndsWith(" " + expected, Shape(b.X, 0));
@@ -100,20 +100,20 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void AddedImages_GetFreshRelationshipIdsAndParts()
 		{
-			string old = T6Book.Anchor(0, "<xdr:pic><xdr:nvPicPr><xdr:cNvPr id=\"2\" name=\"Old\"/><xdr:cNvPicPr/></xdr:nvPicPr><xdr:blipFill><a:blip r:embed=\"rId1\"/><a:stretch><a:fillRect/></a:stretch></xdr:blipFill><xdr:spPr><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></xdr:spPr></xdr:pic>");
+			string old = ScratchBook.Anchor(0, "<xdr:pic><xdr:nvPicPr><xdr:cNvPr id=\"2\" name=\"Old\"/><xdr:cNvPicPr/></xdr:nvPicPr><xdr:blipFill><a:blip r:embed=\"rId1\"/><a:stretch><a:fillRect/></a:stretch></xdr:blipFill><xdr:spPr><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></xdr:spPr></xdr:pic>");
 			string sheet2 = "<sheetFormatPr defaultRowHeight=\"15\"/><cols><col min=\"1\" max=\"10\" width=\"20\" customWidth=\"1\"/></cols><sheetData/><pageSetup r:id=\"rId1\"/>";
-			byte[] template = T6Book.Make(new[] { Grid + "<drawing r:id=\"rId1\"/>", sheet2 }, null, null, T6Book.Drawing(old).Concat(new object[] {
-				"xl/drawings/_rels/drawing1.xml.rels", T6Book.Rels("rId1", "image", "../media/image1.png"),
-				"xl/media/image1.png", File.ReadAllBytes(T6Book.Data("picture.png")),
-				"xl/worksheets/_rels/sheet2.xml.rels", T6Book.Rels("rId1", "printerSettings", "../printerSettings/printerSettings1.bin"),
+			byte[] template = ScratchBook.Make(new[] { Grid + "<drawing r:id=\"rId1\"/>", sheet2 }, null, null, ScratchBook.Drawing(old).Concat(new object[] {
+				"xl/drawings/_rels/drawing1.xml.rels", ScratchBook.Rels("rId1", "image", "../media/image1.png"),
+				"xl/media/image1.png", File.ReadAllBytes(ScratchBook.Data("picture.png")),
+				"xl/worksheets/_rels/sheet2.xml.rels", ScratchBook.Rels("rId1", "printerSettings", "../printerSettings/printerSettings1.bin"),
 				"xl/printerSettings/printerSettings1.bin", new byte[220] }).ToArray());
-			using (T6Book b = new T6Book(template))
+			using (ScratchBook b = new ScratchBook(template))
 			{
 				XlsxCore x = b.X;
-				x.Cell("B2").AddImage(T6Book.Data("picture.png"), -1, -1, -1, -1, 20, 20, new DrawValue(), 0, 0, null);
-				x.Cell("B2").AddImage(T6Book.Data("block.emf"), -1, -1, -1, -1, 100, 20, new DrawValue(), 0, 1, "OnSheet2");
+				x.Cell("B2").AddImage(ScratchBook.Data("picture.png"), -1, -1, -1, -1, 20, 20, new DrawValue(), 0, 0, null);
+				x.Cell("B2").AddImage(ScratchBook.Data("block.emf"), -1, -1, -1, -1, 100, 20, new DrawValue(), 0, 1, "OnSheet2");
 				Assert.Equal(0, (int)x.ErrorNo);
-				x.Cell("C3").AddImage(T6Book.Data("picture.png"), -1, -1, -1, -1, 20, 20, new DrawValue(), 0, 0, "Old");
+				x.Cell("C3").AddImage(ScratchBook.Data("picture.png"), -1, -1, -1, -1, 20, 20, new DrawValue(), 0, 0, "Old");
 				Assert.Equal(ErrorNo.DrawError, x.ErrorNo);
 
 				XlsxCore y = b.Reopen();
@@ -121,9 +121,9 @@ namespace JalvoRia.Xlsx.Tests
 				y.SheetNo = 1;
 				Assert.Equal(new[] { "OnSheet2" }, y.ImageNames());
 				Assert.EndsWith(" 1+0,1+0-1+100,1+20", Shape(y, 0));
-				Assert.Contains("<Relationship Id=\"rId2\" Type=\"" + T6Book.Rel + "/image\" Target=\"../media/image2.png\" />", b.Part("xl/drawings/_rels/drawing1.xml.rels"));
+				Assert.Contains("<Relationship Id=\"rId2\" Type=\"" + ScratchBook.Rel + "/image\" Target=\"../media/image2.png\" />", b.Part("xl/drawings/_rels/drawing1.xml.rels"));
 				Assert.Contains("r:embed=\"rId2\"", b.Part("xl/drawings/drawing1.xml"));
-				Assert.Contains("<Relationship Id=\"rId2\" Type=\"" + T6Book.Rel + "/drawing\" Target=\"../drawings/drawing2.xml\" />", b.Part("xl/worksheets/_rels/sheet2.xml.rels"));
+				Assert.Contains("<Relationship Id=\"rId2\" Type=\"" + ScratchBook.Rel + "/drawing\" Target=\"../drawings/drawing2.xml\" />", b.Part("xl/worksheets/_rels/sheet2.xml.rels"));
 				Assert.Contains("<drawing r:id=\"rId2\" />", b.Part("xl/worksheets/sheet2.xml"));
 				Assert.Contains("Target=\"../media/image3.emf\"", b.Part("xl/drawings/_rels/drawing2.xml.rels"));
 				Assert.Contains("<Override PartName=\"/xl/drawings/drawing2.xml\"", b.Part("[Content_Types].xml"));

@@ -12,7 +12,7 @@ namespace JalvoRia.Xlsx.Tests
 		// ITEMS は二つの範囲、LOCAL は Sheet1 と Sheet2 それぞれの固有の名前、OTHER は Sheet2 の範囲
 		static byte[] Template()
 		{
-			return T6Book.Make(new[] { "<sheetFormatPr defaultRowHeight=\"15\"/><sheetData/>", "<sheetData/>" },
+			return ScratchBook.Make(new[] { "<sheetFormatPr defaultRowHeight=\"15\"/><sheetData/>", "<sheetData/>" },
 				"<definedName name=\"ITEMS\">Sheet1!$B$2:$C$3,Sheet1!$E$5</definedName><definedName name=\"LOCAL\" localSheetId=\"0\">Sheet1!$A$1</definedName>"
 				+ "<definedName name=\"OTHER\">Sheet2!$D$4</definedName><definedName name=\"LOCAL\" localSheetId=\"1\">Sheet2!$F$6</definedName>");
 		}
@@ -26,7 +26,7 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void NamedRanges_ReadChangedAndSaved()
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				Assert.Equal(new[] { "ITEMS", "LOCAL", null, null }, x.RangeNames());
@@ -65,7 +65,7 @@ namespace JalvoRia.Xlsx.Tests
 		[InlineData("col-", 0, 1, "0,1,1,2 3,4,3,4")]
 		public void NameAreas_FollowRowAndColumnChanges(string change, int at, int count, string expected)
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				if (change == "row+")

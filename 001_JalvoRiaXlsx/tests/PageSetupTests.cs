@@ -17,13 +17,13 @@ namespace JalvoRia.Xlsx.Tests
 			BitConverter.GetBytes((short)1000).CopyTo(devmode, 82);
 			BitConverter.GetBytes((short)600).CopyTo(devmode, 90);
 			Encoding.Unicode.GetBytes("Postcard").CopyTo(devmode, 102);
-			return T6Book.Make(new[] {
+			return ScratchBook.Make(new[] {
 				"<sheetViews><sheetView showZeros=\"0\" workbookViewId=\"0\"/></sheetViews><sheetData/><printOptions horizontalCentered=\"1\" verticalCentered=\"1\"/>"
 				+ "<pageMargins left=\"0.5\" right=\"0.6\" top=\"0.7\" bottom=\"0.8\" header=\"0.2\" footer=\"0.3\"/><pageSetup paperSize=\"8\" scale=\"75\" orientation=\"landscape\" pageOrder=\"overThenDown\" r:id=\"rId1\"/>"
 				+ "<headerFooter><oddHeader>&amp;CTitle</oddHeader><oddFooter>&amp;RPage &amp;P</oddFooter></headerFooter>"
 				+ "<rowBreaks count=\"2\" manualBreakCount=\"2\"><brk id=\"10\" max=\"16383\" man=\"1\"/><brk id=\"20\" max=\"16383\" man=\"1\"/></rowBreaks><colBreaks count=\"1\" manualBreakCount=\"1\"><brk id=\"5\" max=\"1048575\" man=\"1\"/></colBreaks>",
 				"<sheetData/>" }, null, null,
-				"xl/worksheets/_rels/sheet1.xml.rels", T6Book.Rels("rId1", "printerSettings", "../printerSettings/printerSettings1.bin"),
+				"xl/worksheets/_rels/sheet1.xml.rels", ScratchBook.Rels("rId1", "printerSettings", "../printerSettings/printerSettings1.bin"),
 				"xl/printerSettings/printerSettings1.bin", devmode);
 		}
 
@@ -41,7 +41,7 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void PageSetup_ReadWrittenAndReadBack()
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				Assert.Equal("8 75 0 600 3 12,15,17,20,5,7", Page(x));
@@ -81,7 +81,7 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void PageSetup_DefaultsAndRefusedValues()
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				x.Zoom = 401;

@@ -24,7 +24,7 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void ValidationsFormatsAndLinks_ReadFromAWorkbook()
 		{
-			using (T6Book b = new T6Book(System.IO.File.ReadAllBytes(T6Book.Data("validation.xlsx"))))
+			using (ScratchBook b = new ScratchBook(System.IO.File.ReadAllBytes(ScratchBook.Data("validation.xlsx"))))
 			{
 				XlsxCore x = b.X;
 				Assert.Equal(5, x.GetDataValidationCount());
@@ -58,10 +58,10 @@ namespace JalvoRia.Xlsx.Tests
 		[InlineData("type=\"none\" showInputMessage=\"true\" promptTitle=\"T\" prompt=\"P\" sqref=\"F1\">", "none between 010 F1 [] 0 0 T:P::")]
 		public void DataValidation_ReadByType(string validation, string expected)
 		{
-			byte[] template = T6Book.Make(new[] { "<sheetData/><dataValidations count=\"1\"><dataValidation " + validation + "</dataValidation></dataValidations>",
+			byte[] template = ScratchBook.Make(new[] { "<sheetData/><dataValidations count=\"1\"><dataValidation " + validation + "</dataValidation></dataValidations>",
 				"<sheetData><row r=\"1\"><c r=\"A1\" t=\"s\"><v>0</v></c></row><row r=\"2\"><c r=\"A2\" t=\"s\"><v>1</v></c></row></sheetData>" },
 				"<definedName name=\"Colors\">Sheet2!$A$1:$A$2</definedName>", new[] { "x", "y" });
-			using (T6Book b = new T6Book(template))
+			using (ScratchBook b = new ScratchBook(template))
 				Assert.Equal(expected, Text(b.X.GetDataValidation(0)));
 		}
 	}

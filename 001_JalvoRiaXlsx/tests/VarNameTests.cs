@@ -8,19 +8,19 @@ using Xunit;
 namespace JalvoRia.Xlsx.Tests
 {
 	// Keyword と VarInsertMode を変えるので並べて走らせない
-	[Collection("T6 statics")]
+	[Collection("shared statics")]
 	public class VarNameTests
 	{
 		// 変数：B2・C4 に **abc、D2 に **xyz、E2 に数式の結果 **f、F2 に ##h、テキストボックスに **tb と（二つの run に分かれた）**two
 		static byte[] Template()
 		{
-			return T6Book.Make(new[] { "<sheetFormatPr defaultRowHeight=\"15\"/><sheetData><row r=\"2\"><c r=\"B2\" t=\"s\"><v>0</v></c><c r=\"D2\" t=\"s\"><v>1</v></c><c r=\"E2\" t=\"str\"><f>\"**f\"</f><v>**f</v></c><c r=\"F2\" t=\"s\"><v>2</v></c></row><row r=\"4\"><c r=\"C4\" t=\"s\"><v>0</v></c></row></sheetData><drawing r:id=\"rId1\"/>" },
-				null, new[] { "**abc", "**xyz", "##h" }, T6Book.Drawing(TextBox(5, 2, "<a:r><a:t>**tb</a:t></a:r>") + TextBox(9, 3, "<a:r><a:t>**</a:t></a:r><a:r><a:t>two</a:t></a:r>")));
+			return ScratchBook.Make(new[] { "<sheetFormatPr defaultRowHeight=\"15\"/><sheetData><row r=\"2\"><c r=\"B2\" t=\"s\"><v>0</v></c><c r=\"D2\" t=\"s\"><v>1</v></c><c r=\"E2\" t=\"str\"><f>\"**f\"</f><v>**f</v></c><c r=\"F2\" t=\"s\"><v>2</v></c></row><row r=\"4\"><c r=\"C4\" t=\"s\"><v>0</v></c></row></sheetData><drawing r:id=\"rId1\"/>" },
+				null, new[] { "**abc", "**xyz", "##h" }, ScratchBook.Drawing(TextBox(5, 2, "<a:r><a:t>**tb</a:t></a:r>") + TextBox(9, 3, "<a:r><a:t>**</a:t></a:r><a:r><a:t>two</a:t></a:r>")));
 		}
 
 		static string TextBox(int row, int id, string runs)
 		{
-			return T6Book.Anchor(row, "<xdr:sp><xdr:nvSpPr><xdr:cNvPr id=\"" + id + "\" name=\"TB" + id + "\"/><xdr:cNvSpPr txBox=\"1\"/></xdr:nvSpPr><xdr:spPr><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></xdr:spPr><xdr:txBody><a:bodyPr/><a:lstStyle/><a:p>" + runs + "</a:p></xdr:txBody></xdr:sp>");
+			return ScratchBook.Anchor(row, "<xdr:sp><xdr:nvSpPr><xdr:cNvPr id=\"" + id + "\" name=\"TB" + id + "\"/><xdr:cNvSpPr txBox=\"1\"/></xdr:nvSpPr><xdr:spPr><a:prstGeom prst=\"rect\"><a:avLst/></a:prstGeom></xdr:spPr><xdr:txBody><a:bodyPr/><a:lstStyle/><a:p>" + runs + "</a:p></xdr:txBody></xdr:sp>");
 		}
 
 		static string Names(XlsxCore x, string only = null)
@@ -38,7 +38,7 @@ namespace JalvoRia.Xlsx.Tests
 		[Fact]
 		public void Variables_FoundAndWrittenThroughTheirNames()
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				Assert.Equal(6, x.VarNameCount());
@@ -69,10 +69,10 @@ namespace JalvoRia.Xlsx.Tests
 		[InlineData(VarInsertMode.All, "##", "##h")]
 		public void KeywordAndInsertMode_ChooseTheVariables(VarInsertMode mode, string keyword, string expected)
 		{
-			T6Book b = null;
+			ScratchBook b = null;
 			try
 			{
-				b = new T6Book(Template(), x => { x.Keyword = keyword; x.VarInsertMode = mode; });
+				b = new ScratchBook(Template(), x => { x.Keyword = keyword; x.VarInsertMode = mode; });
 				Assert.Equal(expected, string.Join(" ", b.X.GetVarNames().Select(c => c.VarName)));
 				b.X.Cell(expected.Split(' ')[0]).Str = "w";
 				Assert.Equal(0, (int)b.X.ErrorNo);
@@ -96,7 +96,7 @@ namespace JalvoRia.Xlsx.Tests
 		[InlineData("clear", 1, 3, "**abc@1,1 **abc@2,3")]
 		public void VariablePositions_FollowRowChanges(string change, int row, int count, string expected)
 		{
-			using (T6Book b = new T6Book(Template()))
+			using (ScratchBook b = new ScratchBook(Template()))
 			{
 				XlsxCore x = b.X;
 				if (change == "insert")

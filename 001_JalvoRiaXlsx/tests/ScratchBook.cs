@@ -9,17 +9,17 @@ using Xunit;
 namespace JalvoRia.Xlsx.Tests
 {
 	// 変数・名前・ページ設定・図形・検証の試験用：小さなブックをその場で作り、XlsxCore で開いて保存する
-	internal sealed class T6Book : IDisposable
+	internal sealed class ScratchBook : IDisposable
 	{
 		const string Main = "http://schemas.openxmlformats.org/spreadsheetml/2006/main";
 		const string Ct = "application/vnd.openxmlformats-officedocument.spreadsheetml.";
 		internal const string Rel = "http://schemas.openxmlformats.org/officeDocument/2006/relationships";
 		internal readonly XlsxCore X = new XlsxCore(800912677);
 		internal readonly string Out = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xlsx");
-		T6Book reopened;
+		ScratchBook reopened;
 
 		// before: 開く前の設定（Keyword、VarInsertMode）
-		internal T6Book(byte[] template, Action<XlsxCore> before = null)
+		internal ScratchBook(byte[] template, Action<XlsxCore> before = null)
 		{
 			if (before != null)
 				before(X);
@@ -109,7 +109,7 @@ namespace JalvoRia.Xlsx.Tests
 		internal XlsxCore Reopen()
 		{
 			Save();
-			reopened = new T6Book(File.ReadAllBytes(Out));
+			reopened = new ScratchBook(File.ReadAllBytes(Out));
 			return reopened.X;
 		}
 
@@ -123,8 +123,8 @@ namespace JalvoRia.Xlsx.Tests
 	}
 
 	// Keyword と VarInsertMode は全体で共有される：変える試験は他と並べて走らせない
-	[CollectionDefinition("T6 statics", DisableParallelization = true)]
-	public class T6Statics
+	[CollectionDefinition("shared statics", DisableParallelization = true)]
+	public class SharedStatics
 	{
 	}
 }
