@@ -26,25 +26,16 @@ namespace JalvoRia.Xlsx{
         internal void Set_auto(UInt32 param) { this.validFlgs |= DEF_CorderValid_auto; this._auto = (param == 0 ? false : true); }
         internal static int Compare(ColorDefine item1, ColorDefine item2) {
             int i;
-            UInt32 flgs = item1.validFlgs - item2.validFlgs;
-
-            i = item1.validFlgs.CompareTo(item2.validFlgs);
-            if(flgs != 0) {
+            if((i = item1.validFlgs.CompareTo(item2.validFlgs)) != 0) {
                 return i;
             }
-            flgs = item1.indexed - item2.indexed;
-            i = item1.indexed.CompareTo(item2.indexed);
-            if(flgs != 0) {
+            if((i = item1.indexed.CompareTo(item2.indexed)) != 0) {
                 return i;
             }
-            flgs = item1.rgb - item2.rgb;
-            i = item1.rgb.CompareTo(item2.rgb);
-            if(flgs != 0) {
+            if((i = item1.rgb.CompareTo(item2.rgb)) != 0) {
                 return i;
             }
-            flgs = item1.theme - item2.theme;
-            i = item1.theme.CompareTo(item2.theme);
-            if(flgs != 0) {
+            if((i = item1.theme.CompareTo(item2.theme)) != 0) {
                 return i;
             }
             if((i = item1.tint.CompareTo(item2.tint)) != 0) {

@@ -358,13 +358,13 @@ namespace JalvoRia.Ole
 			}
 			if (memoryStream.Length > 0)
 			{
-				uint pos = (uint) memoryStream.Length;
+				uint length = (uint) memoryStream.Length;
 				uint written = 0;
 				long newPosition;
 				try
 				{
 					stream.Seek(0, (uint) STREAM_SEEK_SET, out newPosition);
-					stream.Write(memoryStream.GetBuffer(), pos, out written);
+					stream.Write(memoryStream.GetBuffer(), length, out written);
 				}
 				catch
 				{
