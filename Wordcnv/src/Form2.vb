@@ -19,6 +19,9 @@ Public Class Form2
     End Sub
 
     Private Sub p_Exited(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim p As System.Diagnostics.Process = DirectCast(sender, System.Diagnostics.Process)
+        RemoveHandler p.Exited, AddressOf p_Exited
+        p.Dispose()
         Close()
     End Sub
 
