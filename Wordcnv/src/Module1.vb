@@ -149,7 +149,7 @@ Module Module1
         Dim c As Integer
 
         c = InStr(rd_msg, ",")
-        If c = 0 And Len(rd_msg) > 0 Then
+        If c = 0 Then
             str_read = rd_msg
         Else
             str_read = Left(rd_msg, c - 1)
@@ -275,7 +275,7 @@ Module Module1
                 txt = Replace(txt, ">", "&gt;")
                 txt = Replace(txt, "<", "&lt;")
                 ' w:t needs xml:space="preserve" to keep leading or trailing spaces.
-                If Left(txt, 1) = " " Then
+                If Left(txt, 1) = " " Or Right(txt, 1) = " " Then
                     st_ = "<w:t xml:space=""preserve"">" & txt & "</w:t>"
                 Else
                     st_ = "<w:t>" & txt & "</w:t>"
@@ -365,7 +365,7 @@ Module Module1
                         st = Replace(st, "&", "&amp;")
                         st = Replace(st, "<", "&lt;")
                         st = Replace(st, ">", "&gt;")
-                        If Left(st, 1) = " " Then
+                        If Left(st, 1) = " " Or Right(st, 1) = " " Then
                             st_ = "<w:t xml:space=""preserve"">" & st & "</w:t>"
                         Else
                             st_ = "<w:t>" & st & "</w:t>"
@@ -1054,6 +1054,12 @@ ByRef ax As Double, ByRef ay As Double) As Short
                     Case Else
                         Result1 = TextOut(Mhdc, (dx - Math.Sin(rt * rad / 180) * sz), (dy + Math.Cos(rt * rad / 180) * sz), moji, ln)
                 End Select
+                If zk_sw = 1 Or zk_sw = 2 Then
+                    Result1 = SelectObject(Mhdc, OP_Font)
+                    Result1 = DeleteObject(hFont)
+                    hFont = CreateFont(sz, 0, Int(-rt * 10), 0, 400, 0, 0, 0, 128, 2, 1, 0, 1, fname)
+                    OP_Font = SelectObject(Mhdc, hFont)
+                End If
                 Dim dd As Double
                 Dim dd_x As Double
 
@@ -1077,8 +1083,8 @@ ByRef ax As Double, ByRef ay As Double) As Short
 ByVal ags As Double, ByVal age As Double, ByVal ls As Integer, ByVal lw As Integer)
         Dim Result1 As Integer
 
-        '線種か線幅が変わったか
-        If ls <> Line_S Or lw <> Line_W Then
+        '線種か線幅か色が変わったか
+        If ls <> Line_S Or lw <> Line_W Or Line_R <> 0 Or Line_G <> 0 Or Line_B <> 0 Then
 
 
             Result1 = SelectObject(Mhdc, OldPen) '再び、すでに選択されていたペン
@@ -1108,6 +1114,9 @@ ByVal ags As Double, ByVal age As Double, ByVal ls As Integer, ByVal lw As Integ
 
             Line_S = ls '現在のライン種類
             Line_W = lw '現在の線幅
+            Line_R = 0 '現在のラインの色
+            Line_G = 0 '現在のラインの色
+            Line_B = 0 '現在のラインの色
 
         End If
         Dim bx, by, cx, cy As Double
