@@ -1134,6 +1134,7 @@ ERR_SUB:
                         NewBrush = CreateSolidBrush(RGB(brsR, brsG, brsB))
                         OldBrush = SelectObject(Mhdc, NewBrush)
                         Polygon(Mhdc, wp, pts)
+                        SelectObject(Mhdc, OldBrush)
                         DeleteObject(NewBrush)
 
                         sw1 = True
@@ -1201,7 +1202,7 @@ ERR_SUB:
                         If i5 >= 2 And i5 <= 7 Then OldBrush = SelectObject(Mhdc, NewBrush)
                         ' Polgon 描画
                         Polygon(Mhdc, wp, pts)
-                        If i5 >= 2 And i5 <= 7 Then DeleteObject(NewBrush)
+                        If i5 >= 2 And i5 <= 7 Then SelectObject(Mhdc, OldBrush) : DeleteObject(NewBrush)
 
                         sw1 = True
 
@@ -1277,13 +1278,13 @@ ERR_SUB:
                         ph = ph / 10
                         ' ＢＭＰ用一時ファイル作成
                         strFile = Path_Exe & "/META_FILE/" & Format(wkbno, "") & "bmp.tmp"
-                        ' One file per block number, rewritten for each picture of that block,
-                        ' with positions and sizes in mm. PICTURE does not set sw1, so a block
-                        ' holding only pictures loses its metafile, while its picture is still
-                        ' attached from this file.
+                        ' One file per block number, one line appended for each picture of that
+                        ' block, with positions and sizes in mm. PICTURE does not set sw1, so a
+                        ' block holding only pictures loses its metafile, while its pictures are
+                        ' still attached from this file.
                         f_out = My.Computer.FileSystem.OpenTextFileWriter(
                             strFile,
-                            False,
+                            True,
                             System.Text.Encoding.GetEncoding("shift_jis"))
                         ln1 = Format(px, "") & "," & Format(py, "") & "," & Format(pw, "") & "," & Format(ph, "") & "," & Format(str1, "")
                         'ファイルに書き込む
@@ -1304,6 +1305,11 @@ ERR_SUB:
             ' Cancel is checked after every record. The form is closed here, and Excel_mode then
             ' ends without a message.
             If frm1.Cansel_SW Then
+                f_in.Close()
+                If l1 Then
+                    hemf = CloseEnhMetaFile(Mhdc)
+                    DeleteEnhMetaFile(hemf)
+                End If
                 frm1.Close()
                 frm1.Dispose()
                 Return False
@@ -1331,6 +1337,11 @@ ERR_SUB:
 
         Return (True)
 ERR_SUB:
+        If f_in IsNot Nothing Then f_in.Close()
+        If l1 Then
+            hemf = CloseEnhMetaFile(Mhdc)
+            DeleteEnhMetaFile(hemf)
+        End If
         Return (False)
     End Function
 
@@ -1633,16 +1644,18 @@ ERR_SUB:
                             wf = My.Computer.FileSystem.OpenTextFileReader(
                             bmp,
                             System.Text.Encoding.GetEncoding("shift_jis"))
-                            lbuff = wf.ReadLine()
-                            bmpX = CDbl(Val(str_read(lbuff)))
-                            bmpY = CDbl(Val(str_read(lbuff)))
-                            bmpRX = CDbl(Val(str_read(lbuff)))
-                            bmpRY = CDbl(Val(str_read(lbuff)))
-                            wstr = str_read(lbuff)
+                            Do While wf.EndOfStream = False
+                                lbuff = wf.ReadLine()
+                                bmpX = CDbl(Val(str_read(lbuff)))
+                                bmpY = CDbl(Val(str_read(lbuff)))
+                                bmpRX = CDbl(Val(str_read(lbuff)))
+                                bmpRY = CDbl(Val(str_read(lbuff)))
+                                wstr = str_read(lbuff)
+                                ' Xlsファイルにビットマップ添付
+                                .Pos(0, LineStartPosY + LinePosY).Drawing.AddImage(wstr, bmpX * EmfScaleW, bmpY * EmfScaleH, (bmpX + bmpRX) * EmfScaleW, (bmpY + bmpRY) * EmfScaleH)
+                            Loop
                             wf.Close()
                             wf.Dispose()
-                            ' Xlsファイルにビットマップ添付
-                            .Pos(0, LineStartPosY + LinePosY).Drawing.AddImage(wstr, bmpX * EmfScaleW, bmpY * EmfScaleH, (bmpX + bmpRX) * EmfScaleW, (bmpY + bmpRY) * EmfScaleH)
                         End If
                     End If
                     ' マトリクスがあればマトリクス行数も計算に組み込む
@@ -2011,6 +2024,9 @@ ERR_SUB:
             '---------------
             If frm1.Cansel_SW Then
                 .CloseBook(False)
+                xls.Dispose()
+                frm1.Close()
+                frm1.Dispose()
                 Return -1
             End If
             ' The last sheet is finished here. It is named from its first page to the last page
@@ -2026,6 +2042,8 @@ ERR_SUB:
         Create_SW = True
         Return (0)
 ERR_SUB:
+        If f_in IsNot Nothing Then f_in.Close()
+        If xls IsNot Nothing Then xls.Dispose()
         Return (-1)
 
     End Function
