@@ -1101,6 +1101,7 @@ ERR_SUB:
 
                         Line_S = 0
                         Line_W = 2
+                        Line_R = 0 : Line_G = 0 : Line_B = 0
 
                     Case "BETA"
                         pts = CInt(Val(str_read(ln1)))
@@ -1154,9 +1155,9 @@ ERR_SUB:
                             wp(i1).x = CInt((wp(i1).x + rc.left - MarginLeft) * 10)
                         Next
                         ' Pen 変更
-                        If i3 <> Line_S Or f0 <> Line_W Then
-                            ' The pen is rebuilt only when style or width changes; Line_S and
-                            ' Line_W cache the current one.
+                        If i3 <> Line_S Or f0 <> Line_W Or Line_R <> 0 Or Line_G <> 0 Or Line_B <> 0 Then
+                            ' The pen is rebuilt only when style, width or colour changes; Line_S
+                            ' to Line_B cache the current one.
                             SelectObject(Mhdc, OldPen)
                             DeleteObject(NewPen)
                             Select Case i3
@@ -1180,7 +1181,7 @@ ERR_SUB:
                                     NewPen = CreatePen(PS_SOLID, f0 * 10, RGB(0, 0, 0))
                             End Select
                             OldPen = SelectObject(Mhdc, NewPen)
-                            Line_S = i3 : Line_W = CInt(f0)
+                            Line_S = i3 : Line_W = CInt(f0) : Line_R = 0 : Line_G = 0 : Line_B = 0
                         End If
                         ' Hatch Brush
                         Select Case i5
