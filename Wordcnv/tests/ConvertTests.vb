@@ -54,11 +54,11 @@ Public Class ConvertTests
                 Assert.NotEqual("thin", border("E14").Element(X + "top").@style)
                 ' Page breaks after each page's rows.
                 Assert.Equal({"17", "37"}, sheet.Descendants(X + "brk").Select(Function(e) e.@id))
-                ' Each drawing block's metafile at its block's first row, the picture within its block.
+                ' Each drawing block's metafile at its block's first row, both pictures within their block.
                 Dim drawing = "xl/" & target(sheetPath.Replace("worksheets/", "worksheets/_rels/") & ".rels", sheet.Element(X + "drawing").Attributes().First().Value)
                 Dim anchors = part(drawing).Elements(Xdr + "twoCellAnchor").Select(
                     Function(a) a.Descendants(Xdr + "cNvPr").First().@descr.Split("."c).Last() & "@" & a.Element(Xdr + "from").Element(Xdr + "row").Value)
-                Assert.Equal({"emf@0", "emf@17", "png@28"}, anchors)
+                Assert.Equal({"emf@0", "emf@17", "png@28", "png@28"}, anchors)
                 Dim media = zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/media/")).ToArray()
                 Assert.Equal(3, media.Where(Function(e) e.Name.EndsWith(".emf")).Count())
                 For Each e In media.Where(Function(m) m.Name.EndsWith(".emf"))
@@ -66,7 +66,7 @@ Public Class ConvertTests
                     e.Open().Read(head, 0, 44)
                     Assert.Equal(" EMF", System.Text.Encoding.ASCII.GetString(head, 40, 4))
                 Next
-                Assert.Single(media, Function(e) e.Name.EndsWith(".png"))
+                Assert.Equal(2, media.Where(Function(e) e.Name.EndsWith(".png")).Count())
             End Using
         Finally
             DeleteFolder(dir)
