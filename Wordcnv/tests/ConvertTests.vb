@@ -68,6 +68,21 @@ Public Class ConvertTests
                 Next
                 Assert.Equal(2, media.Where(Function(e) e.Name.EndsWith(".png")).Count())
             End Using
+            ' Block 4: the arc after a coloured line of the same style and width gets its own black
+            ' pen, and the label goes on at full height after its "$U" character.
+            Dim records = Function(kind As Integer, offset As Integer)
+                              Dim emf = File.ReadAllBytes(dir & "/META_FILE/4.emf")
+                              Dim found As New List(Of Integer)
+                              Dim at = 0
+                              Do While at < emf.Length
+                                  If BitConverter.ToInt32(emf, at) = kind Then found.Add(BitConverter.ToInt32(emf, at + offset))
+                                  at += BitConverter.ToInt32(emf, at + 4)
+                              Loop
+                              Return found
+                          End Function
+            Assert.Equal({0, 255, 0}, records(38, 24))
+            Dim heights = records(82, 12)
+            Assert.Equal(heights.First(), heights.Last())
         Finally
             DeleteFolder(dir)
         End Try
