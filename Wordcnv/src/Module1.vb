@@ -891,7 +891,7 @@ Module Module1
 #Region "メタファイル"
 
     Public Sub Line_Wmf(ByVal sx As Single, ByVal sy As Single, ByVal ex As Single, ByVal ey As Single, _
-                        ByVal ls As Integer, ByVal lw As Integer, ByVal cr As Integer, ByVal cg As Integer, ByVal cb As Integer)
+                        ByVal ls As Integer, ByVal lw As Integer, ByVal cb As Integer, ByVal cg As Integer, ByVal cr As Integer)
         Dim Result1 As Integer
         Dim wk As POINTAPI ' 選択された座標
 
@@ -904,24 +904,24 @@ Module Module1
             Result1 = DeleteObject(NewPen) 'ペンの削除
             Select Case ls
                 Case 0 '実線
-                    NewPen = CreatePen(PS_SOLID, lw * 10, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_SOLID, lw * 10, RGB(cr, cg, cb))
                 Case 1 '点線
                     ' Styled pens get width 0 because GDI draws dots and dashes only at widths of
                     ' 1 or less. lw, scaled by 10, applies to solid pens only.
-                    NewPen = CreatePen(PS_DOT, 0, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_DOT, 0, RGB(cr, cg, cb))
                 Case 2 '破線
-                    NewPen = CreatePen(PS_DASH, 0, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_DASH, 0, RGB(cr, cg, cb))
 
                 Case 3 '鎖線
-                    NewPen = CreatePen(PS_DASHDOT, 0, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_DASHDOT, 0, RGB(cr, cg, cb))
 
                 Case 4 '鎖線
-                    NewPen = CreatePen(PS_DASHDOTDOT, 0, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_DASHDOTDOT, 0, RGB(cr, cg, cb))
                 Case 5 '線なし
-                    NewPen = CreatePen(PS_NULL, 0, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_NULL, 0, RGB(cr, cg, cb))
 
                 Case Else '実線
-                    NewPen = CreatePen(PS_SOLID, lw * 10, RGB(cb, cg, cr))
+                    NewPen = CreatePen(PS_SOLID, lw * 10, RGB(cr, cg, cb))
             End Select
 
 
