@@ -105,9 +105,9 @@ Module Module1
 
 
     Public Structure RECT2
-        Public left_Renamed As Integer
+        Public left As Integer
         Public Top As Integer
-        Public Right_Renamed As Integer
+        Public Right As Integer
         Public Bottom As Integer
     End Structure
     Public Structure POINTAPI
@@ -946,7 +946,7 @@ Module Module1
     ''' moves the result to (kx,ky), returned in ax and ay. (10,0) about (0,0) with cs=0, sn=1,
     ''' scl=1 and k=(0,0) gives (0,10). Always returns 0.
     ''' </summary>
-    Public Function funCal_cvt(ByRef mx As Double, ByRef my_Renamed As Double, _
+    Public Function funCal_cvt(ByRef mx As Double, ByRef my As Double, _
 ByRef zx As Double, ByRef zy As Double, _
 ByRef cs As Double, ByRef sn As Double, _
 ByRef scl As Double, _
@@ -956,7 +956,7 @@ ByRef ax As Double, ByRef ay As Double) As Short
         Dim vx, vy As Double
 
         dx = (mx - zx)
-        dy = (my_Renamed - zy)
+        dy = (my - zy)
 
         vx = dx * cs - dy * sn
         vy = dx * sn + dy * cs

@@ -1079,7 +1079,7 @@ ERR_SUB:
                         prvbno = wkbno
                         l1 = True
                         ' Meta 開始
-                        rc2.left_Renamed = 0
+                        rc2.left = 0
                         rc2.Top = 0
                         ' The frame is in 0.01 mm; block coordinates are in 0.1 mm, hence * 10.
                         ' Width is the paper width less the page margins: with Page_RECT left +
@@ -1087,7 +1087,7 @@ ERR_SUB:
                         ' becomes 0.
                         rc2.Bottom = CInt((rc.Bottom - rc.Top) * 10)
                         If rc2.Bottom < 0 Then rc2.Bottom = 0  ' 1.3.0 対応
-                        rc2.Right_Renamed = CInt(((mmPaperW * 10) - (Page_RECT.Right + Page_RECT.left)) * 10)
+                        rc2.Right = CInt(((mmPaperW * 10) - (Page_RECT.Right + Page_RECT.left)) * 10)
                         ly = "META_FILE/" & Format(wkbno, "") & ".emf"
                         Mhdc = CreateEnhMetaFile(0, ly, rc2, 0)
                         ' Mode 3 is MM_HIMETRIC: 0.01 mm per unit, with y increasing upward. That
