@@ -1175,8 +1175,8 @@ ERR_SUB:
                                 Case 4
                                     NewPen = CreatePen(PS_DASHDOTDOT, 0, RGB(0, 0, 0))
                                 Case 5
-                                    ' 5 is PS_NULL, so no outline is drawn.
-                                    NewPen = CreatePen(5, 0, RGB(0, 0, 0))
+                                    ' No outline is drawn.
+                                    NewPen = CreatePen(PS_NULL, 0, RGB(0, 0, 0))
                                 Case Else
                                     NewPen = CreatePen(PS_SOLID, f0 * 10, RGB(0, 0, 0))
                             End Select
