@@ -11,18 +11,22 @@ namespace JalvoRia.Xlsx.Tests
 		[Theory]
 		[InlineData("bytes")]
 		[InlineData("stream")]
+		[InlineData("written stream")]
 		[InlineData("outStream")]
 		public void OpenBookEmbed_SavesAWorkbookThatOpensAgain(string form)
 		{
 			byte[] template = TestBook.Template();
 			string file = TestBook.TempName();
 			var output = new MemoryStream();
+			var written = new MemoryStream();
+			written.Write(template, 0, template.Length);
 			try
 			{
 				using (var book = new XlsxCore(800912677))
 				{
 					int rc = form == "bytes" ? book.OpenBookEmbed(file, template)
 						: form == "stream" ? book.OpenBookEmbed(file, new MemoryStream(template))
+						: form == "written stream" ? book.OpenBookEmbed(file, written)
 						: book.OpenBookEmbed(output, template);
 					Assert.Equal(0, rc);
 					book.Cell("B2").Str = "saved";

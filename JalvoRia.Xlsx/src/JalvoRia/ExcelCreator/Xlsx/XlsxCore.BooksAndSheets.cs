@@ -247,7 +247,11 @@ namespace JalvoRia.ExcelCreator.Xlsx
         {
             long position = templateStream.Position;
             byte[] data = new byte[(int)templateStream.Length];
-            templateStream.Read(data, 0, (int)templateStream.Length);
+            templateStream.Seek(0, SeekOrigin.Begin);
+            for (int read = 0, n = 1; read < data.Length && n > 0; read += n)
+            {
+                n = templateStream.Read(data, read, data.Length - read);
+            }
             templateStream.Seek(position, SeekOrigin.Begin);
             return data;
         }
