@@ -114,6 +114,8 @@ namespace JalvoRia.Xlsx.Tests
 			{
 				var b = s.Book;
 				b.Cell("A1").Str = "origin";
+				b.DeleteSheet(0, 0);
+				Assert.Equal(ErrorNo.ArgumentError, b.ErrorNo);
 				b.AddSheet(2, -1);
 				Assert.Equal(3, b.SheetCount);
 				b.CopySheet(0, 1, "Copy");

@@ -386,14 +386,14 @@ namespace JalvoRia.ExcelCreator.Xlsx
                 this.SetError(ErrorNo.SheetNotFound);
                 return;
             }
+            if (deleteCount <= 0)
+            {
+                deleteCount = 1;
+            }
             if (sheetCount == deleteCount || sheetNo + deleteCount > sheetCount)
             {
                 this.SetError(ErrorNo.ArgumentError);
                 return;
-            }
-            if (deleteCount <= 0)
-            {
-                deleteCount = 1;
             }
             deleteCount = Math.Min(sheetCount - sheetNo, deleteCount);
             ErrorNo error = ErrorNo.NoError;
