@@ -49,6 +49,7 @@ namespace JalvoRia.Xlsx.Tests
 				Assert.True(x.VarCheck("**XYZ"));
 				Assert.False(x.VarCheck("**none"));
 
+				x.Cell("**abc,A6:A7").Func2("1+1", 2);
 				x.Cell("**abc").Str = "A";
 				x.Cell("**xyz_[1:2]").Str = "offset";
 				x.Cell("**f,**two").Str = "B";
@@ -59,6 +60,7 @@ namespace JalvoRia.Xlsx.Tests
 				Assert.Equal(0, y.VarNameCount());
 				Assert.Equal("A|A|offset|B||##h", string.Join("|", new[] { "B2", "C4", "E4", "E2", "D2", "F2" }.Select(c => y.Cell(c).Str)));
 				Assert.Equal("T B", TextBoxText(y, 0) + " " + TextBoxText(y, 1));
+				Assert.Equal("2 2", y.Cell("A6").Str + " " + y.Cell("A7").Str);
 			}
 		}
 

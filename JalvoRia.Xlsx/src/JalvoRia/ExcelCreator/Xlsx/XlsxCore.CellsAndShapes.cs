@@ -158,7 +158,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                                 break;
                             }
                         }
-                        if(isVarDefCell) break;
+                        if (errNo != ErrorNo.Ok) break;
                     }
                 }
 
