@@ -943,7 +943,7 @@ namespace JalvoRia.ExcelCreator.Xlsx
                         break;
 
                     case XlsxCellValueType.FormulaV:
-                        dataType = XlsxDataType.XLS_TYPE_STRING;
+                        dataType = XlsxDataType.XLS_TYPE_DOUBLE;
                         dbldata = val.dblVal;
                         stringData = val.strVal;
                         xfno = (val.xfno == -1) ? 0 : val.xfno;
