@@ -842,7 +842,7 @@ Module Module1
         wt_str.WriteLine("</wp:positionH>")
 
         wt_str.WriteLine("<wp:positionV relativeFrom=""paragraph"">")
-        oy = 3600
+        oy = oy * 3600
         st = "<wp:posOffset>" & Format$(Int(oy)) & "</wp:posOffset>"
         wt_str.WriteLine(st)
         wt_str.WriteLine("</wp:positionV>")

@@ -65,4 +65,14 @@ Public Class RuleTests
             DeleteFolder(dir)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub PictureAnchorOffsetsAreInEmu()
+        Dim ms As New MemoryStream()
+        Using w As New StreamWriter(ms)
+            xml_png(w, 1, 50, 20, 10, 30, "png1")
+        End Using
+        Dim xml = Text.Encoding.UTF8.GetString(ms.ToArray())
+        Assert.Equal({"36000", "108000"}, Text.RegularExpressions.Regex.Matches(xml, "<wp:posOffset>(\d+)</wp:posOffset>").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value))
+    End Sub
 End Class
