@@ -7,10 +7,11 @@ namespace JalvoRia.ExcelCreator
         /// </summary>
         internal enum Wareki
         {
-            Heisei = 0,
-            Showa = 1,
-            Taisho = 2,
-            Meiji = 3
+            Reiwa = 0,
+            Heisei = 1,
+            Showa = 2,
+            Taisho = 3,
+            Meiji = 4
         }
     }
 }

@@ -54,6 +54,7 @@ namespace JalvoRia.ExcelCreator
         internal static string[] longWeekAlpha = new string[] { "Saturday", "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday" };
 
         internal static Nengo[] Nengo = new Nengo[] {
+											new Nengo(0, "R", "令", "令和"),
 											new Nengo(0, "H", "平", "平成"),
 											new Nengo(0, "S", "昭", "昭和"),
 											new Nengo(0, "T", "大", "大正"),
@@ -187,6 +188,7 @@ namespace JalvoRia.ExcelCreator
             if (Nengo[(int)FormatDateTime.Wareki.Heisei].date == 0)
             {
                 Nengo[(int)FormatDateTime.Wareki.Heisei].date = 1; // dummy
+                Nengo[(int)FormatDateTime.Wareki.Reiwa].date = new FormatDateTime(2019, 5, 1).date;
                 Nengo[(int)FormatDateTime.Wareki.Heisei].date = new FormatDateTime(1989, 1, 8).date;
                 Nengo[(int)FormatDateTime.Wareki.Showa].date = new FormatDateTime(1926, 12, 25).date;
                 Nengo[(int)FormatDateTime.Wareki.Taisho].date = new FormatDateTime(1912, 7, 30).date;

@@ -102,6 +102,7 @@ namespace JalvoRia.ExcelCreator.Tests
         [InlineData("昭29", 20000, "gge")]
         [InlineData("昭和62年8月11日", 32000, "ggge\"年\"m\"月\"d\"日\"")]
         [InlineData("H29.9.22", 43000, "ge.m.d")]
+        [InlineData("令和5年3月15日", 45000, "ggge\"年\"m\"月\"d\"日\"")]
         public void JapaneseEraCodes(string expected, double serial, string format)
         {
             Assert.Equal(expected, Number(serial, format));
