@@ -140,6 +140,10 @@ namespace JalvoRia.Xlsx
 						{
 							attributeList[i].name = name;
 						}
+						if(value != null)
+						{
+							attributeList[i].value = value;
+						}
 						return true;
 					}
 				}
