@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 
 ''' <summary>The rules the conversion rests on: field reading, Shift_JIS byte positions, the marking of superscript and subscript spans and their splitting into runs.</summary>
@@ -73,6 +74,6 @@ Public Class RuleTests
             xml_png(w, 1, 50, 20, 10, 30, "png1")
         End Using
         Dim xml = Text.Encoding.UTF8.GetString(ms.ToArray())
-        Assert.Equal({"36000", "108000"}, Text.RegularExpressions.Regex.Matches(xml, "<wp:posOffset>(\d+)</wp:posOffset>").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value))
+        Assert.Equal({"36000", "108000"}, Regex.Matches(xml, "<wp:posOffset>(\d+)</wp:posOffset>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
     End Sub
 End Class
